@@ -1,0 +1,4 @@
+namespace FireFly.Core.Models;
+
+/// <summary>Destination folders.</summary>
+public sealed record LibraryPaths(string MovieRoot, string SeriesRoot);

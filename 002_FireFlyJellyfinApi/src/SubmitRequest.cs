@@ -1,0 +1,6 @@
+using FireFly.Core.Models;
+
+namespace FireFly.Jellyfin.Api;
+
+/// <summary>Send a picked release to a download client (stage three).</summary>
+public sealed record SubmitRequest(MediaQuery Query, string ReleaseId);
