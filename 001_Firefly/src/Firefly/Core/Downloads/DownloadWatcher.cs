@@ -45,7 +45,7 @@ public sealed partial class DownloadWatcher
 
     /// <summary>有没有任何进行中的下载需要守护（决定后台线程该不该睡下去）。</summary>
     public bool HasActiveDownloads =>
-        _store.Read(l => l.Tasks.Any(t => t.State is TaskState.Submitting or TaskState.Downloading));
+        _store.Read(l => l.Tasks.Any(t => t.State is TaskState.Submitted or TaskState.Downloading));
 
     public void Tick()
     {
@@ -95,7 +95,7 @@ public sealed partial class DownloadWatcher
                 t.LastProgressAt = now;
                 t.BytesDone = progress.BytesDone;
                 t.StableChecks = 0;
-                if (t.State is TaskState.Submitting or TaskState.Stalled)
+                if (t.State is TaskState.Submitted or TaskState.Stalled)
                 {
                     t.State = TaskState.Downloading;
                     t.Message = null;
@@ -128,7 +128,7 @@ public sealed partial class DownloadWatcher
             }
 
             // 还没完成：看看是不是没在下
-            if (t.State == TaskState.Submitting && progress.BytesDone == 0
+            if (t.State == TaskState.Submitted && progress.BytesDone == 0
                 && now - t.SubmittedAt > _options.NoFileTimeout)
             {
                 t.State = TaskState.Stalled;

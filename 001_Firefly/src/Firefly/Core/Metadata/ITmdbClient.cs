@@ -1,4 +1,3 @@
-using FireFly.Core.Utilities;
 
 namespace FireFly.Core.Metadata;
 

@@ -97,7 +97,7 @@ public sealed partial class TmdbClient
     internal static TmdbPageResult ToSearchPage(TmdbPage? page, string images = "https://image.tmdb.org/t/p")
         => new(page?.Page ?? 1, Math.Min(page?.TotalPages ?? 1, 500), page?.TotalResults ?? 0,
             page?.Results?.Where(r => r.MediaType is "movie" or "tv")
-                .Select(r => r.ToItem(r.MediaType == "tv" ? MediaKind.Tv : MediaKind.Movie, images)).ToList() ?? []);
+                .Select(r => r.ToItem(r.MediaType == "tv" ? MediaKind.Series : MediaKind.Movie, images)).ToList() ?? []);
 
     // 条目原名、中文地区备用名、各季集数与类型
     public async Task<TmdbNames> NamesAsync(MediaKind kind, string tmdbId, CancellationToken ct)
@@ -218,7 +218,7 @@ public sealed partial class TmdbClient
         var key = size + "/" + file;
         // A disk hit returns the content type from the file extension, not whatever the server
         // sent when the image was first fetched.
-        if (_imageCache?.Get(key) is { } hit) return (hit.Body, type);
+        if (_imageCache?.Get(key) is { } hit) return (hit.Data, type);
         using var response = await _http.GetAsync($"{_settings().Images}/{size}/{file}", ct).ConfigureAwait(false);
         // Failed responses are neither cached nor distinguished from rejected input; both return
         // null.

@@ -30,11 +30,10 @@ public sealed class DownloadTask
     public List<string> ArchivedPaths { get; set; } = new();
 
     /// <summary>
-    /// Not serialized; derived from State, true for Pending, Resolving, Downloading and Organizing,
-    /// false for every other state.
+    /// Not serialized; derived from State, true until the task is Done or Failed.
     /// </summary>
     [JsonIgnore]
-    public bool IsActive => State is TaskState.Pending or TaskState.Resolving or TaskState.Downloading or TaskState.Organizing;
+    public bool IsActive => State is not (TaskState.Done or TaskState.Failed);
 }
 
 public sealed record DownloadProgress(long BytesDone, long BytesTotal, bool Complete, IReadOnlyList<string> CompletedFiles);

@@ -35,7 +35,7 @@ public sealed class SearchService
             rules,
             category => {
                 var words = keywords();
-                return new SearchPlan(category, sources().Select((s, i) => new SourcePlan(s, words, i)).ToList(), words);
+                return new SearchPlan(category, sources().Select((s, i) => new SourcePlan(s, words, i)).ToList(), words, false);
             }) { }
 
     private readonly ConcurrentDictionary<string, (DateTimeOffset At, SearchResult Result)> _cache = new();
@@ -142,7 +142,7 @@ public sealed class SearchService
             ? NeedsSeriesFallback(all, _rules(), query.SeasonEpisodes)
             : all.Count < MinResultsPerPackType;
 
-        return new SearchResult(query, Order(all, plan), queries, errors) { Plan = plan.Summary(), NeedsFallback = needs };
+        return new SearchResult(query, Order(all, plan), queries, errors, false) { Plan = plan.Summary(), NeedsFallback = needs };
     }
 
     // ------------------------------------------------------------- 少量挖掘
@@ -168,7 +168,7 @@ public sealed class SearchService
             all = Filter(more, query);
         }
 
-        return new SearchResult(query, Order(all, plan), queries, errors) { Plan = plan.Summary() };
+        return new SearchResult(query, Order(all, plan), queries, errors, false) { Plan = plan.Summary() };
     }
 
     /// <summary>季号的三种写法：不带季号、「第N季」、「SNN」。</summary>

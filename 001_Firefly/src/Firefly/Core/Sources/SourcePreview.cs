@@ -1,7 +1,6 @@
 using System.Text.Json;
 using FireFly.Core.Models;
 using FireFly.Core.Rules;
-using FireFly.Core.Services;
 
 namespace FireFly.Core.Sources;
 
