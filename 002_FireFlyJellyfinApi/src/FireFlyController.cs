@@ -89,7 +89,7 @@ public sealed class FireFlyController : ControllerBase
             // 2592000 seconds is 30 days. Marking the image immutable lets browsers skip
             // revalidation entirely for that time.
             Response.Headers.CacheControl = "public, max-age=2592000, immutable";
-            return File(image.Value.Bytes, image.Value.ContentType);
+            return File(image.Value.Body, image.Value.ContentType);
         }
         catch (Exception ex) when ((ex is HttpRequestException or TaskCanceledException) && !ct.IsCancellationRequested)
         {
@@ -424,7 +424,7 @@ public sealed class FireFlyController : ControllerBase
         }
         if (!string.IsNullOrEmpty(tmdbId) && _runtime.Tmdb.Configured)
         {
-            var item = await _runtime.Tmdb.DetailAsync(MediaKind.Tv, tmdbId, ct).ConfigureAwait(false);
+            var item = await _runtime.Tmdb.DetailAsync(MediaKind.Series, tmdbId, ct).ConfigureAwait(false);
             // Zero, negative or unknown season counts are raised to 1, so the range is never
             // empty.
             var count = Math.Max(1, item?.SeasonCount ?? 1);
@@ -452,19 +452,20 @@ public sealed class FireFlyController : ControllerBase
         return ApiJson(new
         {
             query = result.Query,
-            releases = result.Releases.Select(r => new
+            releases = result.Releases.Select(r => (r, DisplayName: r.DisplayName ?? ReleaseDisplay.Name(result.Query, r), ReleaseGroup: r.Traits.Publisher)).Select(x => new
             {
-                r.Id,
-                r.Name,
-                coverage = r.Coverage,
-                r.SizeBytes,
-                r.PublishedAt,
-                r.Seeders,
-                renamed = r.Renamed,
-                matched = r.Matched,
+                Id = x.r.InfoHash,
+                x.r.Name,
+                coverage = ReleaseDisplay.Coverage(x.r, _runtime.Rules, result.Query.SeasonEpisodes),
+                x.r.SizeBytes,
+                PublishedAt = x.r.CreatedAt,
+                x.r.Seeders,
+                // 显示名与发布名不同：下载时按显示名改名；命中了关键词的排在前面
+                renamed = !string.Equals(x.DisplayName, x.r.Name, StringComparison.OrdinalIgnoreCase),
+                matched = x.r.KeywordRank is not null,
                 // 发布名已经带着制作组了就不再加一次
-                displayName = r.DisplayName.Contains(r.ReleaseGroup, StringComparison.OrdinalIgnoreCase)
-                    ? r.DisplayName : r.DisplayName + " @" + r.ReleaseGroup,
+                displayName = string.IsNullOrEmpty(x.ReleaseGroup) || x.DisplayName.Contains(x.ReleaseGroup, StringComparison.OrdinalIgnoreCase)
+                    ? x.DisplayName : x.DisplayName + " @" + x.ReleaseGroup,
             }),
             errors = result.Errors.Count,
             fromCache = result.FromCache,
@@ -560,7 +561,7 @@ public sealed class FireFlyController : ControllerBase
             {
                 OriginalTitle = query.OriginalTitle ?? Different(names.OriginalTitle, query.Title),
                 AlternateTitles = names.AlternateTitles,
-                SeasonEpisodes = query.Kind == MediaKind.Tv && names.SeasonEpisodes is { } seasons
+                SeasonEpisodes = query.Kind == MediaKind.Series && names.SeasonEpisodes is { } seasons
                                  && seasons.TryGetValue(query.Season ?? 1, out var n)
                     ? n : null,
                 // 体裁已经定了就直接用，否则按 TMDb 的类型推
@@ -583,7 +584,7 @@ public sealed class FireFlyController : ControllerBase
     /// </summary>
     private static MediaKind ParseKind(string? kind)
         => kind is "tv" or "Series" or "series"
-            ? MediaKind.Tv
+            ? MediaKind.Series
             : MediaKind.Movie;
 
     /// <summary>
@@ -625,13 +626,13 @@ public sealed class FireFlyController : ControllerBase
         {
             Kind = r.Kind ?? MediaKind.Movie, Title = r.Title?.Trim() ?? string.Empty,
             OriginalTitle = Different(r.OriginalTitle, r.Title), Year = r.Year,
-            Season = r.Kind == MediaKind.Tv ? r.Season ?? 1 : null, TmdbId = r.TmdbId,
+            Season = r.Kind == MediaKind.Series ? r.Season ?? 1 : null, TmdbId = r.TmdbId,
         };
     }
 
     private static MediaQuery FromSeries(Series s, int season) => new()
     {
-        Kind = MediaKind.Tv, Title = s.Name, OriginalTitle = Different(s.OriginalTitle, s.Name), Year = s.ProductionYear,
+        Kind = MediaKind.Series, Title = s.Name, OriginalTitle = Different(s.OriginalTitle, s.Name), Year = s.ProductionYear,
         Season = season, TmdbId = s.GetProviderId(MediaBrowser.Model.Entities.MetadataProvider.Tmdb),
     };
 

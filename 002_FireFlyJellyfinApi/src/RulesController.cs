@@ -286,7 +286,7 @@ public sealed class RulesController : ControllerBase
         };
 
         var result = await service
-            .SearchAsync(media, automatic: true, SearchStage.Initial, ct)
+            .SearchAsync(media, refresh: true, SearchStage.Preferred, ct)
             .ConfigureAwait(false);
 
         // Hit counts use only releases that pass the quality filter, not all results.

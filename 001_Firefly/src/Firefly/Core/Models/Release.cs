@@ -22,6 +22,8 @@ public sealed record Release
     /// </summary>
     public ReleaseTraits Traits { get; init; } = new();
     public string? DisplayName { get; init; }
+    /// <summary>Seeders the indexer reported, when it reports them.</summary>
+    public int? Seeders { get; init; }
 
     /// <summary>Internal ranking metadata; never serialized.</summary>
     [JsonIgnore]

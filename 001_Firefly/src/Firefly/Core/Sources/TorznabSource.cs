@@ -185,6 +185,7 @@ public sealed class TorznabSource : IResourceSource
                     DateTimeStyles.AssumeUniversal, out var date) ? date : null,
                 Source = sourceName,
                 Traits = ReleaseParser.Parse(title),
+                Seeders = (int?)Long(attributes.GetValueOrDefault("seeders")),
             });
         }
         return results;
