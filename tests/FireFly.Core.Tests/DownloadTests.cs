@@ -115,4 +115,15 @@ public sealed class DownloadTests : IDisposable
         Assert.Equal(TaskState.Downloading, app.ListTasks()[0].State);
         Assert.Null(app.ListTasks()[0].Message);
     }
+
+    [Fact]
+    public void ArchivingTaskCannotBeDismissed()
+    {
+        var store = new JsonStore<TaskList>(Path.Combine(_root, "tasks.json"));
+        store.Update(l => { l.Tasks.Add(new DownloadTask { Id = "a", State = TaskState.Archiving }); l.Tasks.Add(new DownloadTask { Id = "b", State = TaskState.Failed }); return 0; });
+        var app = new FireFlyApp(store, new MacThunderDownloader(() => _root, () => _rules));
+        Assert.False(app.Dismiss("a"));
+        Assert.True(app.Dismiss("b"));
+        Assert.Equal(["a"], app.ListTasks().Select(t => t.Id));
+    }
 }
