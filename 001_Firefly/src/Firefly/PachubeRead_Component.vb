@@ -299,7 +299,7 @@ Public Class PachubeRead_Component
             Me.JSON = True
             currentfeedtype = Right(feed, 4)
             m_OnFeedChanged = True
-        Else
+        ElseIf Not (Right(feed, 3) = "xml" Or Right(feed, 3) = "csv" Or Right(feed, 4) = "json") Then
             ' A missing or empty URL also lands here, because Right returns an empty string for
             ' it.
             Me.AddRuntimeMessage(GH_RuntimeMessageLevel.Warning, "File type is not supported")
