@@ -235,10 +235,21 @@ public sealed class RouteTests(HostFixture host)
         Assert.Equal(400, (await host.Post("/FireFly/keywords/try", new { title = "" })).Status);
     }
 
+    [Theory]
+    [InlineData("firefly.js", "application/javascript"), InlineData("firefly-i18n.js", "application/javascript"), InlineData("firefly-drawer.js", "application/javascript"),
+     InlineData("firefly-hot.js", "application/javascript"), InlineData("firefly-detail.js", "application/javascript"), InlineData("firefly.css", "text/css")]
+    public async Task WebFilesAreServedWithTheirContentType(string name, string type)
+    {
+        var response = await host.Client.GetAsync("/FireFly/web/" + name);
+        Assert.Equal(type, response.Content.Headers.ContentType?.MediaType);
+        Assert.True((await response.Content.ReadAsByteArrayAsync()).Length > 100);
+    }
+
     [Fact]
-    public async Task UnknownAssetIsNotFound()
+    public async Task UnknownAssetIsNotFoundAndThePagesExist()
     {
         Assert.Equal(HttpStatusCode.NotFound, (await host.Client.GetAsync("/FireFly/web/..%2Fsecret.js")).StatusCode);
         Assert.Equal(HttpStatusCode.NotFound, (await host.Client.GetAsync("/FireFly/web/other.js")).StatusCode);
+        Assert.All(Plugin.Instance!.GetPages(), p => Assert.NotNull(typeof(Plugin).Assembly.GetManifestResourceStream(p.EmbeddedResourcePath)));
     }
 }
