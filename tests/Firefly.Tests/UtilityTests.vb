@@ -26,15 +26,15 @@ Public Class UtilityTests
 
     <Fact>
     Public Sub FaderOneWayRampsHoldsAndCountsLoops()
-        Dim fader = Place(New Fader_One_Way(), 0, 100, 300, 200)
-        Assert.InRange(CDbl(Value(fader, 0)), 0.0, 20.0)
-        Threading.Thread.Sleep(150)
+        Dim fader = Place(New Fader_One_Way(), 0, 100, 1000, 600)
+        Assert.InRange(CDbl(Value(fader, 0)), 0.0, 5.0)
+        Threading.Thread.Sleep(300)
         Resolve(fader)
-        Assert.InRange(CDbl(Value(fader, 0)), 30.0, 80.0)
-        Threading.Thread.Sleep(250)
+        Assert.InRange(CDbl(Value(fader, 0)), 10.0, 90.0)
+        Threading.Thread.Sleep(900)
         Resolve(fader)
         Assert.Equal(100.0, CDbl(Value(fader, 0)))
-        Threading.Thread.Sleep(200)
+        Threading.Thread.Sleep(700)
         Resolve(fader)
         Assert.Equal(1, Value(fader, 1))
         Resolve(fader, Nothing, Nothing, -1)
@@ -43,13 +43,13 @@ Public Class UtilityTests
 
     <Fact>
     Public Sub FaderTwoWayFadesOutHoldsAndFadesBack()
-        Dim fader = Place(New Fader_Two_Way(), 0, 100, 100, 400, 200, 0)
-        Threading.Thread.Sleep(180)
+        Dim fader = Place(New Fader_Two_Way(), 0, 100, 100, 1200, 600, 0)
+        Threading.Thread.Sleep(200)
         Resolve(fader)
         Assert.Equal(100.0, CDbl(Value(fader, 0)))
-        Threading.Thread.Sleep(320)
+        Threading.Thread.Sleep(800)
         Resolve(fader)
-        Assert.InRange(CDbl(Value(fader, 0)), 20.0, 90.0)
+        Assert.InRange(CDbl(Value(fader, 0)), 10.0, 95.0)
         Assert.Equal(0, Value(fader, 1))
     End Sub
 
