@@ -62,7 +62,7 @@ public sealed class PluginServiceRegistrator : IPluginServiceRegistrator
     }
 }
 
-/// <summary>后台守护：有进行中的任务就推一轮 DownloadWatcher，下载期间持有防睡眠断言。</summary>
+/// <summary>后台守护：每隔一段推一轮 DownloadWatcher（它自己只看进行中的任务），下载期间持有防睡眠断言。</summary>
 public sealed class DownloadService(FireFlyRuntime runtime) : BackgroundService
 {
     public static TimeSpan Interval { get; set; } = TimeSpan.FromSeconds(2);
@@ -72,8 +72,7 @@ public sealed class DownloadService(FireFlyRuntime runtime) : BackgroundService
         using var guard = new FireFly.Core.Downloads.SleepGuard();
         while (!stoppingToken.IsCancellationRequested)
         {
-            if (runtime.App.ListTasks().Any(t => t.IsActive))
-                runtime.Watcher.Tick();
+            runtime.Watcher.Tick();
             guard.Update(runtime.Watcher.HasActiveDownloads);
             try { await Task.Delay(Interval, stoppingToken).ConfigureAwait(false); }
             catch (TaskCanceledException) { return; }
