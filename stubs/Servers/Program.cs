@@ -211,8 +211,8 @@ public static class Servers
         var movie = (string?)i["kind"] == "movie";
         var r = Result(i, false);
         r["genres"] = Ints(i["genre_ids"]).Select(id => new { id, name = (string?)genres.AsArray().FirstOrDefault(g => (int)g!["id"]! == id)?["name"] });
-        r["status"] = "Released";
-        r["original_language"] = "zh";
+        r["status"] = (string?)i["status"];
+        r["original_language"] = (string?)i["original_language"];
         r["tagline"] = "";
         r["homepage"] = "";
         if (movie)

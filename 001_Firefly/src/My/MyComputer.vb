@@ -1,6 +1,7 @@
 ' Stand-in for one member of My.Computer: Ports.OpenSerialPort. Under Mono a SerialPort never raises
 ' DataReceived, so SerialPortWrapper would never see a line. The port returned here polls BytesToRead
-' and raises DataReceived through SerialPort's own OnDataReceived, as the .NET Framework port does.
+' and raises DataReceived through SerialPort's own OnDataReceived, as the .NET Framework port does. It polls
+' only under Mono: on the .NET Framework the port raises the event by itself, and polling would raise it twice.
 Namespace My
 
     Partial Friend Class MyComputer
@@ -20,7 +21,7 @@ Namespace My
         Public Function OpenSerialPort(ByVal portName As String, ByVal baudRate As Integer) As IO.Ports.SerialPort
             Dim port As New PollingSerialPort(portName, baudRate)
             port.Open()
-            port.StartPolling()
+            If Type.GetType("Mono.Runtime") IsNot Nothing Then port.StartPolling()
             Return port
         End Function
 
