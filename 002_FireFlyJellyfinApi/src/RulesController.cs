@@ -93,6 +93,7 @@ public sealed class RulesController : ControllerBase
     public IActionResult Preview([FromBody] PreviewRequest request)
     {
         var rules = _runtime.PreviewRules(request.Overlay);
+        SourceFactory.Create(rules, _runtime.Http);   // adds the warnings of the sources that saving would skip
         return ApiJson(new
         {
             effective = Effective(rules),

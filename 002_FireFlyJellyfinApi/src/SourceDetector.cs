@@ -29,14 +29,18 @@ public sealed partial class SourceDetector(HttpClient http)
         steps.Add(new DetectStep("地址", "ok", uri.GetLeftPart(UriPartial.Path)));
         var name = uri.Host;
 
-        // Torznab：按 t=search 发一次，能读成 rss 就是它
-        var torznab = new SourceRule { Name = name, Kind = SourceFactory.Torznab, Endpoints = [uri.ToString()] };
+        // Torznab：按 t=search 发一次，能读成 rss 就是它；地址里的 apikey 挪进规则的 apiKey
+        var keyed = System.Web.HttpUtility.ParseQueryString(uri.Query);
+        var apiKey = keyed["apikey"];
+        keyed.Remove("apikey");
+        var keyless = new UriBuilder(uri) { Query = keyed.ToString() }.Uri.ToString();
+        var torznab = new SourceRule { Name = name, Kind = SourceFactory.Torznab, Endpoints = [keyless], ApiKey = apiKey };
         try
         {
-            var xml = await http.GetStringAsync(TorznabSource.SearchUrl(uri.ToString(), null, keyword, 10, 0), ct).ConfigureAwait(false);
+            var xml = await http.GetStringAsync(TorznabSource.SearchUrl(keyless, apiKey, keyword, 10, 0), ct).ConfigureAwait(false);
             TorznabSource.ParseFeed(name, xml, out var raw);
             steps.Add(new DetectStep("类型", "ok", $"Torznab（{raw} 条）"));
-            return await FinishAsync(steps, torznab, rules, keyword, TorznabSource.ApiUrl(uri.ToString()), "q", [], [], string.Empty, ct).ConfigureAwait(false);
+            return await FinishAsync(steps, torznab, rules, keyword, TorznabSource.ApiUrl(keyless), "q", [], [], string.Empty, ct).ConfigureAwait(false);
         }
         catch (Exception ex) when (ex is HttpRequestException or SourceException or TaskCanceledException && !ct.IsCancellationRequested)
         {

@@ -180,6 +180,9 @@ public sealed class RouteTests(HostFixture host)
 
         var (_, broken) = await host.Post("/FireFly/rules/preview", new { overlay = "[1]" });
         Assert.Contains("覆盖片段不是 JSON 对象", broken.GetProperty("warnings")[0].GetString());
+
+        var (_, skipped) = await host.Post("/FireFly/rules/preview", new { overlay = "{\"sources\":[{\"name\":\"bare\",\"kind\":\"torznab\",\"endpoints\":[]}]}" });
+        Assert.Equal(["搜索源 bare 缺少地址（endpoints），已跳过"], skipped.GetProperty("warnings").EnumerateArray().Select(w => w.GetString()));
     }
 
     [Fact]
@@ -200,6 +203,7 @@ public sealed class RouteTests(HostFixture host)
     {
         var (_, torznab) = await host.Post("/FireFly/sources/detect", new { url = host.ServersUrl + "/torznab?apikey=" + Servers.IndexerKey, sample = "Dune" });
         Assert.Equal(("torznab", 2, true), (torznab.GetProperty("rule").GetProperty("kind").GetString(), torznab.GetProperty("count").GetInt32(), torznab.GetProperty("known").GetBoolean()));
+        Assert.Equal((Servers.IndexerKey, host.ServersUrl + "/torznab"), (torznab.GetProperty("rule").GetProperty("apiKey").GetString(), torznab.GetProperty("rule").GetProperty("endpoints")[0].GetString()));
 
         var (_, json) = await host.Post("/FireFly/sources/detect", new { url = host.ServersUrl + "/json/search", sample = "Dune" });
         var response = json.GetProperty("rule").GetProperty("response");
