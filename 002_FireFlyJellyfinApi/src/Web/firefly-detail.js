@@ -1,4 +1,4 @@
-// Detail panel: the title from TMDb, its favourite toggle, the season's latest episode, and the release
+// Detail panel: the title from TMDb, its favourite toggle and trailers, the season's latest or next episode, and the release
 // search (preferred stage first, then the deeper fallback when the service asks for it) with a submit per release.
 (function (FF) {
   'use strict';
@@ -14,7 +14,7 @@
       if (!result.releases.length) target.appendChild(FF.el('p', { 'class': 'ff-note', text: FF.t('noReleases') }));
       result.releases.forEach(function (r) {
         var status = FF.el('span', { 'class': 'ff-status' });
-        var cover = r.coverage.fullSeason ? FF.t('fullSeason') : r.coverage.episodes.length ? r.coverage.episodes.join(',') + ' ' + FF.t('episodes') : '';
+        var cover = r.coverage.fullSeason ? FF.t('fullSeason') : r.coverage.episodes.map(function (n) { return 'E' + (n < 10 ? '0' : '') + n; }).join(', ');
         target.appendChild(FF.el('div', { 'class': 'ff-release' }, [
           FF.el('div', { 'class': 'ff-title', text: r.displayName }),
           FF.el('div', { 'class': 'ff-meta', text: [r.name, size(r.sizeBytes), r.seeders != null ? r.seeders + ' ' + FF.t('seeders') : '', cover].filter(Boolean).join(' · ') }),
@@ -41,7 +41,7 @@
         ? FF.api('favorites/' + kind + '/' + item.tmdbId, 'DELETE')
         : FF.api('favorites', 'POST', { kind: kind, tmdbId: item.tmdbId, title: item.title, originalTitle: item.originalTitle,
             year: item.year, posterUrl: item.posterUrl, rating: item.rating });
-      call.then(function (r) { favorite = r.favorite; label(); });
+      call.then(function (r) { favorite = r.favorite; label(); FF.hot.favorites(); });
     });
     label();
     var found = FF.el('div', { 'class': 'ff-releases' });
@@ -55,6 +55,10 @@
         FF.el('p', { 'class': 'ff-meta', text: [item.originalTitle, item.rating ? '★ ' + item.rating : '', (item.genres || []).join(' / '),
           data.inLibrary ? FF.t('inLibrary') : ''].filter(Boolean).join(' · ') }),
         FF.el('p', { text: item.overview || '' }),
+        // TMDb's videos here are YouTube's, as TmdbClient keeps only those.
+        data.showTrailers && item.videos.length ? FF.el('ul', { 'class': 'ff-videos' }, item.videos.map(function (v) {
+          return FF.el('li', {}, [FF.el('a', { href: 'https://www.youtube.com/watch?v=' + encodeURIComponent(v.key), target: '_blank', rel: 'noopener', text: v.name })]);
+        })) : null,
         favButton, seasonRow,
         FF.el('button', { 'class': 'ff-find', text: FF.t('findReleases'), onclick: function () { found.innerHTML = ''; releases(found, query, 'Preferred'); } })
       ])
@@ -68,7 +72,7 @@
         var pick = function (n) {
           query.season = n;
           FF.api('detail/tv/' + item.tmdbId + '/season/' + n).then(function (r) {
-            latest.textContent = r.episode ? ' ' + FF.t('latest') + ': ' + r.episode.episode + ' ' + r.episode.name + ' (' + (r.episode.airDate || '') + ')' : '';
+            latest.textContent = r.episode ? ' ' + FF.t(r.episode.aired ? 'latest' : 'upcoming') + ': ' + r.episode.episode + ' ' + r.episode.name + ' (' + (r.episode.airDate || '') + ')' : '';
           });
         };
         seasonRow.appendChild(select);

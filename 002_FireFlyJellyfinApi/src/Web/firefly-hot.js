@@ -1,7 +1,8 @@
-// Discover rows (filters and pages) and the title search; a card opens the detail panel.
+// Favourites, discover rows (filters and pages) and the title search; a card opens the detail panel.
 (function (FF) {
   'use strict';
   var state = { selection: { category: 'movie', page: 1 }, query: '' };
+  var favoritesBox;
 
   function cards(target, data, load) {
     target.innerHTML = '';
@@ -49,7 +50,16 @@
     }, FF.fail(results));
   }
 
+  function favorites() {
+    FF.api('favorites').then(function (list) {
+      cards(favoritesBox, { items: list });
+      if (list.length) favoritesBox.insertBefore(FF.el('h2', { text: FF.t('favorites') }), favoritesBox.firstChild);
+      else favoritesBox.innerHTML = '';
+    }, FF.fail(favoritesBox));
+  }
+
   FF.hot = {
+    favorites: favorites,
     render: function (root) {
       root.innerHTML = '';
       var input = FF.el('input', { type: 'search', name: 'q', placeholder: FF.t('searchPlaceholder') });
@@ -57,6 +67,8 @@
       var rows = FF.el('div', { 'class': 'ff-rows' });
       root.appendChild(FF.el('form', { 'class': 'ff-search', onsubmit: function (e) { e.preventDefault(); state.query = input.value; if (state.query.trim()) search(results, 1); else discover(rows, results); } },
         [input, FF.el('button', { type: 'submit', text: FF.t('search') })]));
+      favoritesBox = root.appendChild(FF.el('div', { 'class': 'ff-favorites' }));
+      favorites();
       root.appendChild(FF.el('h2', { text: FF.t('discover') }));
       root.appendChild(rows);
       root.appendChild(results);
