@@ -4,7 +4,7 @@
  *   arduino <n> uno     9 values a line  (APin0-5, DPin2, DPin4, DPin7)
  *   arduino <n> mega    26 values a line (APin0-15, DPin22-31)
  *   arduino <n> wii     7 values a line  (AccX, AccY, AccZ, JoyX, JoyY, Zbut, Cbut)
- *   arduino <n> serial  one text line    ("tick,<count>")
+ *   arduino <n> serial  two text lines   ("tick,<count>", sent together as a fast device does)
  * comma separated, CR LF line ends, every 50 ms, the values changing over time; every command line it
  * receives (Uno Write, Serial Write) is printed to standard output. It runs until killed. */
 #define _DEFAULT_SOURCE
@@ -51,7 +51,7 @@ int main(int argc, char **argv)
     for (long tick = 0;; tick++) {
         char line[1024];
         int n = 0;
-        if (count == 0) n = snprintf(line, sizeof line, "tick,%ld\r\n", tick);
+        if (count == 0) n = snprintf(line, sizeof line, "tick,%ld\r\ntick,%ld\r\n", 2 * tick, 2 * tick + 1);
         for (int i = 0; i < count; i++) {
             double wave = sin(tick / 10.0 + i);
             int value = !strcmp(mode, "wii") ? (i < 5 ? (int)(512 + 300 * wave) : (tick / 20 + i) % 2)

@@ -16,7 +16,8 @@ public class RulesTests
         Assert.True(ReleaseParser.Parse("Film.2020.1080p.HDCAM.FRENCH").ForeignOnly);
         Assert.Equal("枪版", ReleaseParser.Parse("Film.2020.1080p.HDCAM.FRENCH").MediaSource);
         Assert.False(ReleaseParser.Parse("Film.2020.FRENCH.ENG.1080p").ForeignOnly);
-        Assert.Equal([5, 12, null], new[] { "Show.S01E05.mkv", "第12集", "Show.2020.1080p" }.Select(ReleaseParser.ParseEpisode));
+        Assert.Null(ReleaseParser.Parse("Film.2019.720p.HDRip.x264").Hdr);
+        Assert.Equal([5, 12, 5, null], new[] { "Show.S01E05.mkv", "第12集", "第０５集", "Show.2020.1080p" }.Select(ReleaseParser.ParseEpisode));
     }
 
     [Fact]

@@ -50,6 +50,8 @@ Public Class DeviceTests
             Dim timed = Place(New Uno_Read_OBSOLETE(), True, 23, True, 50)
             Dim start = timed.OnPingDocument().SolutionCount
             Assert.True(PumpUntil(Function() timed.OnPingDocument().SolutionCount >= start + 3 AndAlso Output(timed, 8).Count > 0, 5000))
+            Resolve(timed, Nothing, 99)
+            Assert.StartsWith("Woops", CStr(Value(timed, 9)))
             Resolve(timed, Nothing, Nothing, False)
             Resolve(open, False)
             Resolve(uno)
@@ -81,6 +83,9 @@ Public Class DeviceTests
                 Assert.All(Enumerable.Range(0, 5), Sub(i) Assert.InRange(CInt(Value(wii, i)), 0, 1023))
                 Assert.Contains(CStr(Value(wii, 6)), {"0", "1"})
             Next
+            Dim old = Place(New Wii_Nunchuck_OBSOLETE(), True, 25, False, 0)
+            Resolve(old, Nothing, 99)
+            Assert.StartsWith("Woops", CStr(Value(old, 7)))
             Resolve(open, False)
         End Using
     End Sub

@@ -33,6 +33,11 @@ Public Class NetworkTests
             Send("none")
             Assert.True(PumpUntil(Function() CStr(Output(tuio, 2)(1)) = "Tracking 0 items", 3000))
             Assert.Equal({5}, Output(tuio, 1).Cast(Of Integer)())
+
+            Dim second = Place(New Reactivision(), Nothing, True, 10.0, True, True)
+            Send("9:0.5:0.5:0")
+            Assert.True(PumpUntil(Function() Output(second, 1).Cast(Of Integer)().Contains(9), 3000))
+            Resolve(second, Nothing, False)
         Finally
             Resolve(tuio, Nothing, False)
         End Try

@@ -54,6 +54,18 @@ Public Class UtilityTests
     End Sub
 
     <Fact>
+    Public Sub FaderOneWayObsoleteFadesOnThroughARejectedInterval()
+        Dim fader = Place(New Fader_One_Way_OBSOLETE(), 0, 100, 1000, 0, True)
+        Dim doc = fader.OnPingDocument()
+        Assert.True(PumpUntil(Function() doc.SolutionCount > 2, 2000))
+        Resolve(fader, Nothing, Nothing, 0)
+        PumpUntil(Function() False, 300)
+        Resolve(fader, Nothing, Nothing, 1000)
+        Assert.InRange(CInt(Value(fader, 0)), 1, 99)
+        Resolve(fader, Nothing, Nothing, Nothing, Nothing, False)
+    End Sub
+
+    <Fact>
     Public Sub WaveSculptSamplesTheWaveAndShiftsItOnEachTick()
         Dim wave = Place(New Wave(), False, 4, 1, 8.0, 2.0, 1.0)
         Assert.Equal({0.0, 2.0, 4.0, 6.0, 8.0}, Output(wave, 1).Cast(Of Double)())
@@ -68,6 +80,9 @@ Public Class UtilityTests
         Resolve(wave, False)
         Dim shifted = Output(wave, 2).Cast(Of Double)().Select(Function(y) Math.Round(y, 6)).ToArray()
         Assert.Equal({1.0, 3.0, 1.0, -1.0, -1.0}, shifted)
+        Resolve(wave, Nothing, 2)
+        Assert.Equal({0.0, 4.0, 8.0}, Output(wave, 1).Cast(Of Double)())
+        Assert.Equal({-1.0, 3.0, -1.0}, Output(wave, 2).Cast(Of Double)().Select(Function(y) Math.Round(y, 6)))
     End Sub
 
     <Fact>
@@ -88,8 +103,13 @@ Public Class UtilityTests
 
             Resolve(player, IO.Path.Combine(IO.Path.GetTempPath(), "missing-firefly.txt"))
             Assert.Equal("c", Value(player, 0))
-            Dim empty = Place(New Playback(), IO.Path.Combine(IO.Path.GetTempPath(), "missing-firefly.txt"), False, New Object() {25})
+            Dim empty = Place(New Playback(), IO.Path.Combine(IO.Path.GetTempPath(), "missing-firefly.txt"), True, New Object() {25})
+            Dim zero = Place(New Playback(), path, True, New Object() {25, 0})
+            Assert.False(PumpUntil(Function() empty.OnPingDocument().SolutionCount + zero.OnPingDocument().SolutionCount > 2, 400))
             Assert.Contains(empty.RuntimeMessages, Function(m) m.Level = GH_RuntimeMessageLevel.Error)
+
+            Dim apart = Place(New Playback(), path, True, New Object() {25, 250}, False)
+            Assert.True(PumpUntil(Function() Output(apart, 0).Cast(Of String)().SequenceEqual({"c", "c"}), 3000))
         Finally
             File.Delete(path)
         End Try

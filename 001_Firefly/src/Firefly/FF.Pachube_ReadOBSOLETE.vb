@@ -82,12 +82,14 @@ Public Class Pachube_Read_OBSOLETE
         strdate = dateTime.ToLongDateString
 
         ' Automatically send Pachube api key with every request
-        Dim myclient As New System.Net.WebClient()
-        ' The key travels as a request header. Every request made through this client carries it.
-        myclient.Headers.Add("X-PachubeApiKey", APIKey)
-        ' The download runs before the extension is checked, so a URL with any other ending is
-        ' still fetched.
-        Dim CSVpoll As String = myclient.DownloadString(FeedURL)
+        Dim CSVpoll As String
+        Using myclient As New System.Net.WebClient()
+            ' The key travels as a request header. Every request made through this client carries it.
+            myclient.Headers.Add("X-PachubeApiKey", APIKey)
+            ' The download runs before the extension is checked, so a URL with any other ending is
+            ' still fetched.
+            CSVpoll = myclient.DownloadString(FeedURL)
+        End Using
 
         ' The comparison is case-sensitive and uses only the last three characters, so "feed.CSV"
         ' matches neither branch.
@@ -108,11 +110,11 @@ Public Class Pachube_Read_OBSOLETE
             ' With no resolver, external DTDs and entities referenced by the feed are not fetched.
             doc.XmlResolver = Nothing
             Try
-                ' A parse error is only written to the console. The document stays empty, no data
-                ' nodes are found, and the XML lists go out empty.
                 doc.Load(New System.IO.StringReader(CSVpoll))
             Catch exp As System.Xml.XmlException
-                Console.WriteLine(exp.Message)
+                ' A feed that is not XML gives its parse error and no outputs.
+                Me.AddRuntimeMessage(Grasshopper.Kernel.GH_RuntimeMessageLevel.Error, exp.Message)
+                Exit Sub
             End Try
 
             ' This line accesses the child nodes of a 'data' tag. There is an assumpstion here that the source code is correctly formatted.
@@ -179,10 +181,6 @@ Public Class Pachube_Read_OBSOLETE
 
         End If
 
-
-        ''''''''''''''''
-        ' Dispose the Client
-        myclient.Dispose()
 
     End Sub
 

@@ -12,12 +12,13 @@ Public Class Playback
     Private m_eventObjectsDeleted As Boolean = False
     ''' <summary>
     ''' A Windows Forms timer raises Tick on the UI thread, so the tick handler and SolveInstance
-    ''' never run at the same time.
+    ''' never run at the same time. It ticks every 25 ms, the smallest frame rate allowed.
     ''' </summary>
-    Private WithEvents tmrEvent As New System.Windows.Forms.Timer
+    Private WithEvents tmrEvent As New System.Windows.Forms.Timer With {.Interval = 25}
     Private m_workdata As New List(Of String)
     Private m_repeat, m_reset, startboolean As Boolean
-    Private m_index, m_tickcount, m_framerate As New List(Of Integer)
+    Private m_index, m_framerate As New List(Of Integer)
+    Private m_tickcount As New List(Of Long)
     Private m_initial As Integer
     Private m_logpath As String
 
@@ -86,6 +87,7 @@ Public Class Playback
         If e.Objects.Contains(Me) Then
             tmrEvent.Enabled = False
             RemoveHandler CType(sender, GH_Document).ObjectsDeleted, AddressOf ObjectsDeleted
+            m_eventObjectsDeleted = False
         End If
     End Sub
 
@@ -106,8 +108,7 @@ Public Class Playback
         DA.GetData(0, m_logpath)
         Dim start As Boolean
         DA.GetData(1, start)
-        ' Interval is never set here, so the timer ticks at the Windows Forms default of 100 ms. A
-        ' 25 ms rate therefore still advances at most once per tick.
+        ' The timer ticks every 25 ms, so each rate advances on the first tick after it is due.
         If start = True Then
             tmrEvent.Enabled = True
         Else
@@ -118,18 +119,19 @@ Public Class Playback
         DA.GetDataList(2, m_framerate)
         ' Test to make sure framerates are at least 25 ms  
         For i = 0 To m_framerate.Count - 1
-            ' A zero or negative rate ends the solve with no output. Rates from 1 to 24 are raised
-            ' to 25.
+            ' A zero or negative rate stops the timer and ends the solve with no output. Rates from 1
+            ' to 24 are raised to 25.
             If m_framerate(i) <= 0 Then
+                tmrEvent.Enabled = False
                 Exit Sub
             End If
             m_framerate(i) = Math.Max(m_framerate(i), 25)
         Next
         ' The per-rate lists only grow. If the rates go from {100, 500} to {100}, a second slot
-        ' remains but only slot 0 keeps advancing.
+        ' remains but only slot 0 keeps advancing, and the output drops the second slot below.
         If m_tickcount.Count <> m_framerate.Count Then
             While m_tickcount.Count < m_framerate.Count
-                m_tickcount.Add(Environment.TickCount)
+                m_tickcount.Add(Clock.ElapsedMilliseconds)
             End While
         End If
         If m_index.Count <> m_framerate.Count Then
@@ -161,6 +163,7 @@ Public Class Playback
 
         If m_workdata.Count < 1 Then
             AddRuntimeMessage(GH_RuntimeMessageLevel.Error, "Not enough elements in " & m_logpath & " to compute solution")
+            tmrEvent.Enabled = False
             Exit Sub
         End If
 
@@ -169,6 +172,7 @@ Public Class Playback
             While m_playbackline.Count < m_framerate.Count
                 m_playbackline.Add(m_workdata(0))
             End While
+            m_playbackline.RemoveRange(m_framerate.Count, m_playbackline.Count - m_framerate.Count)
         End If
 
         ' Set the playback output
@@ -185,21 +189,20 @@ Public Class Playback
                 For i = 0 To m_framerate.Count - 1
                     ''Checks to see if current absolute timeframe is greater than last measurement
                     ''If so, it loops back around to the beginning.  
-                    If Environment.TickCount > m_tickcount(i) Then
+                    If Clock.ElapsedMilliseconds > m_tickcount(i) Then
                         ' With 3 lines, repeat produces 0, 1, 2, 0, because -1 plus 1 wraps to 0.
-                        ' Without repeat, Exit Sub skips re-enabling the timer, so every cursor
-                        ' stops until a solve with Start true.
+                        ' Without repeat, a cursor stays on the last line while the others go on.
                         If m_counter(i) >= m_workdata.Count - 1 Then
                             If m_repeat Then
                                 m_counter(i) = -1
                             Else
-                                Exit Sub
+                                Continue For
                             End If
                         End If
                         m_counter(i) += 1
                         m_index(i) = m_counter(i)
                         ' The next advance for this slot is due one frame rate from now.
-                        m_tickcount(i) = Environment.TickCount + m_framerate(i)
+                        m_tickcount(i) = Clock.ElapsedMilliseconds + m_framerate(i)
 
                         m_playbackline(i) = m_workdata(m_index(i))
                     End If
@@ -211,9 +214,10 @@ Public Class Playback
                 Next
             End If
 
-            ' Expiring the solution re-runs SolveInstance, which rereads the file on every tick.
+            ' Expiring the solution re-runs SolveInstance, which rereads the file on every tick. A
+            ' file that has lost all its lines leaves the timer stopped, as the solve's error does.
             ExpireSolution(True)
-            tmrEvent.Enabled = True
+            tmrEvent.Enabled = m_workdata.Count > 0
         End If
     End Sub
 

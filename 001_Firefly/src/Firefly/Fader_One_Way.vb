@@ -105,12 +105,12 @@ Public Class Fader_One_Way
         If _d < 0 Then Return
 
         If _mstart Then
-            StartTime = Environment.TickCount
+            StartTime = Clock.ElapsedMilliseconds
             _cnt = 0
             _mstart = False
         End If
 
-        Dim ts As Long = Environment.TickCount - StartTime
+        Dim ts As Long = Clock.ElapsedMilliseconds - StartTime
 
         ' A T of 0 never enters this branch because ts is not negative, so the division below
         ' cannot be by zero.
@@ -128,7 +128,7 @@ Public Class Fader_One_Way
 
             ' The cycle of T+D ms is over, so the clock restarts and one loop is counted. _cv is
             ' not updated here, so this solve repeats the previous output.
-            StartTime = Environment.TickCount
+            StartTime = Clock.ElapsedMilliseconds
             _cnt = _cnt + 1
 
         End If

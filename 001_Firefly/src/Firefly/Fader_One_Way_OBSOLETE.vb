@@ -115,6 +115,7 @@ Public Class Fader_One_Way_OBSOLETE
         If e.Objects.Contains(Me) Then
             tmrEvent.Enabled = False
             RemoveHandler DirectCast(sender, GH_Document).ObjectsDeleted, AddressOf Me.ObjectsDeleted
+            m_eventObjectsDeleted = False
         End If
     End Sub
 
@@ -136,21 +137,26 @@ Public Class Fader_One_Way_OBSOLETE
 
         DA.GetData(0, val1)
         DA.GetData(1, val2)
-        DA.GetData(2, easeOut)
-        ' Enforces the documented 100 ms minimum fade. Returning here also skips the Start read,
-        ' so the timer keeps its current state.
-        If easeOut < 100 Then
+        ' A Start of False stops the timer even when a time below is rejected.
+        Dim start As Boolean
+        DA.GetData(4, start)
+        If Not start Then tmrEvent.Enabled = False
+        ' Enforces the documented 100 ms minimum fade. A rejected time is not kept, so a running
+        ' timer goes on with the last accepted ones.
+        Dim fade, wait As Integer
+        DA.GetData(2, fade)
+        If fade < 100 Then
             Return
         End If
 
-        DA.GetData(3, delay)
-        If delay < 0 Then
+        DA.GetData(3, wait)
+        If wait < 0 Then
             Return
         End If
+        easeOut = fade
+        delay = wait
 
-        ' In VB a property passed ByRef is copied back after the call, so the Start input directly
-        ' enables or disables the timer.
-        DA.GetData(4, tmrEvent.Enabled)
+        tmrEvent.Enabled = start
 
         ' Publishes whatever the last tick computed, not a value calculated from this solve's
         ' inputs.
@@ -162,7 +168,7 @@ Public Class Fader_One_Way_OBSOLETE
         ' First tick only: lays out the end of the fade and the end of the delay from the current
         ' time.
         If CurrentIndex = 0 Then
-            StartTime = Environment.TickCount
+            StartTime = Clock.ElapsedMilliseconds
             StartTimewait = StartTime + easeOut
             StartTimeEout = StartTime + easeOut + delay
 
@@ -172,13 +178,13 @@ Public Class Fader_One_Way_OBSOLETE
         ' on at the end.
         tmrEvent.Enabled = False
 
-        If System.Environment.TickCount > TickCount Then
+        If Clock.ElapsedMilliseconds > TickCount Then
 
-            CurrentTime = Environment.TickCount
+            CurrentTime = Clock.ElapsedMilliseconds
 
             ' Fade plus delay has elapsed, so a new cycle is scheduled from now.
             If CurrentTime >= StartTimeEout Then
-                StartTime = Environment.TickCount
+                StartTime = Clock.ElapsedMilliseconds
                 StartTimewait = StartTime + easeOut
                 StartTimeEout = StartTime + easeOut + delay
             End If

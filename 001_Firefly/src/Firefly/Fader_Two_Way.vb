@@ -122,14 +122,14 @@ Public Class Fader_Two_Way
 
         ' AT START OF SELF RUN...
         If _mstart Then
-            StartTime = Environment.TickCount
+            StartTime = Clock.ElapsedMilliseconds
             _cnt = 0
             _mstart = False
         End If
 
         ' Elapsed ms in the current cycle. The phase boundaries below fall at T1, T1+D1, T1+D1+T2
         ' and T1+D1+T2+D2.
-        Dim ts As Long = Environment.TickCount - StartTime
+        Dim ts As Long = Clock.ElapsedMilliseconds - StartTime
 
         ' A zero T1 or T2 makes its branch range empty, so neither division can be by zero.
         If ts < _t1 Then
@@ -154,7 +154,7 @@ Public Class Fader_Two_Way
 
             ' The loop is complete, so the clock restarts and the loop is counted. _cv is not set
             ' here, so this solve repeats the previous output.
-            StartTime = Environment.TickCount
+            StartTime = Clock.ElapsedMilliseconds
             _cnt = _cnt + 1
 
         End If

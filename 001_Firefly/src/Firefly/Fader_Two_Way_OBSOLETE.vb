@@ -126,6 +126,7 @@ Public Class Fader_Two_Way_OBSOLETE
         If e.Objects.Contains(Me) Then
             tmrEvent.Enabled = False
             RemoveHandler DirectCast(sender, GH_Document).ObjectsDeleted, AddressOf Me.ObjectsDeleted
+            m_eventObjectsDeleted = False
         End If
     End Sub
 
@@ -146,32 +147,41 @@ Public Class Fader_Two_Way_OBSOLETE
         End If
 
         DA.GetData(0, minval)
+        ' A Start of False stops the timer even when a time below is rejected.
+        Dim start As Boolean
+        DA.GetData(6, start)
+        If Not start Then tmrEvent.Enabled = False
         ' Inputs are read out of index order. The fade-out time is checked before the maximum is
         ' read, so a rejected fade-out leaves maxval at its previous value.
-        DA.GetData(2, easeOut)
+        Dim fadeOut, fadeIn, waitOut, waitIn As Integer
+        DA.GetData(2, fadeOut)
         ' Both fade times must be at least 100 ms, as the input descriptions state, and the tick
-        ' divides by them.
-        If easeOut < 100 Then
+        ' divides by them. Rejected times are not kept, so a running timer goes on with the last
+        ' accepted ones.
+        If fadeOut < 100 Then
             Return
         End If
 
         DA.GetData(1, maxval)
-        DA.GetData(3, easeIn)
-        If easeIn < 100 Then
+        DA.GetData(3, fadeIn)
+        If fadeIn < 100 Then
             Return
         End If
 
-        DA.GetData(4, delayout)
-        If delayout < 0 Then
+        DA.GetData(4, waitOut)
+        If waitOut < 0 Then
             Return
         End If
-        DA.GetData(5, delayin)
-        If delayin < 0 Then
+        DA.GetData(5, waitIn)
+        If waitIn < 0 Then
             Return
         End If
-        ' VB copies a ByRef property back after the call, so the Start input sets whether the
-        ' timer runs.
-        DA.GetData(6, tmrEvent.Enabled)
+        easeOut = fadeOut
+        easeIn = fadeIn
+        delayout = waitOut
+        delayin = waitIn
+
+        tmrEvent.Enabled = start
 
         ' Publishes the value from the last tick; this solve does not compute a new one.
         DA.SetData(0, myFade)
@@ -183,7 +193,7 @@ Public Class Fader_Two_Way_OBSOLETE
         ' delayin=500, the phases end at start+1000, +1500, +3500 and +4000.
         If CurrentIndex = 0 Then
 
-            StartTime = Environment.TickCount
+            StartTime = Clock.ElapsedMilliseconds
 
             StartTimeoutwait = StartTime + easeOut
             StartTimeEout = StartTime + easeOut + delayout
@@ -192,15 +202,15 @@ Public Class Fader_Two_Way_OBSOLETE
         End If
 
         ' Unlike the one-way version, this tick does not pause the timer while it works.
-        If System.Environment.TickCount > TickCount Then
+        If Clock.ElapsedMilliseconds > TickCount Then
 
-            CurrentTime = Environment.TickCount
+            CurrentTime = Clock.ElapsedMilliseconds
 
             ' The full cycle is done, so the schedule is rebuilt from now. CurrentIndex is set
             ' back to 1 later in the same tick.
             If CurrentTime >= StartTimeEin Then
                 CurrentIndex = 0
-                StartTime = Environment.TickCount
+                StartTime = Clock.ElapsedMilliseconds
 
                 StartTimeoutwait = StartTime + easeOut
                 StartTimeEout = StartTime + easeOut + delayout

@@ -233,29 +233,34 @@ Public Class Reactivision
             Me.plist.Clear()
             Me.idlist.Clear()
             t_display.Clear()
-            If Not TuioTracker.Client Is Nothing Then
-                If TuioTracker.Client.isConnected = True And flist.Count > 0 Then
-                    For Each kvp As KeyValuePair(Of Integer, c_fiducial) In flist
-                        Dim tpl As Plane
-                        ' The frame at (x, y) is then spun about its own normal by the marker
-                        ' angle, so each plane follows both the position and the rotation of its
-                        ' marker.
-                        tsrf.FrameAt(kvp.Value.x, kvp.Value.y, _
-                                     tpl)
-                        tpl.Rotate(kvp.Value.r, tpl.Normal)
-                        plist.Add(tpl)
-                        idlist.Add(kvp.Key)
-                        If ga Then
-                            t_display.AddText(kvp.Key.ToString(), tpl, 1, Color.DarkRed)
-                        End If
-                    Next
+            ' The TUIO client thread changes flist, so it is read under its lock.
+            SyncLock flist
+                If Not TuioTracker.Client Is Nothing Then
+                    If TuioTracker.Client.isConnected = True And flist.Count > 0 Then
+                        For Each kvp As KeyValuePair(Of Integer, c_fiducial) In flist
+                            Dim tpl As Plane
+                            ' The frame at (x, y) is then spun about its own normal by the marker
+                            ' angle, so each plane follows both the position and the rotation of its
+                            ' marker.
+                            tsrf.FrameAt(kvp.Value.x, kvp.Value.y, _
+                                         tpl)
+                            tpl.Rotate(kvp.Value.r, tpl.Normal)
+                            plist.Add(tpl)
+                            idlist.Add(kvp.Key)
+                            If ga Then
+                                t_display.AddText(kvp.Key.ToString(), tpl, 1, Color.DarkRed)
+                            End If
+                        Next
+                    End If
                 End If
-            End If
+            End SyncLock
         Else
             ' Stopping forgets every tracked marker, so a restart begins with an empty list.
             Me.plist.Clear()
             Me.idlist.Clear()
-            Me.flist.Clear()
+            SyncLock flist
+                Me.flist.Clear()
+            End SyncLock
             Me.ClearDisplay(True, False)
             If t_display IsNot Nothing Then
                 t_display.Clear()
@@ -295,37 +300,43 @@ Public Class Reactivision
 
     Private Sub addTuioObject(ByVal tobj As TUIO.TuioObject) Implements TUIO.TuioListener.addTuioObject
         Dim i As Integer = tobj.getSymbolID
-        ' Symbol IDs of 200 and above are ignored. The guard below stops them from reaching the
-        ' indexer.
-        If i < 200 AndAlso flist.ContainsKey(i) = False Then
-            flist.Add(i, New c_fiducial)
-        End If
-        If flist.ContainsKey(i) = False Then Return
-        flist.Item(i).x = tobj.getX
-        ' TUIO y grows downward from the top of the camera image, while surface v grows upward.
-        ' Flipping it keeps the planes upright.
-        flist.Item(i).y = 1 - tobj.getY
-        flist.Item(i).r = tobj.getAngle
+        SyncLock flist
+            ' Symbol IDs of 200 and above are ignored. The guard below stops them from reaching the
+            ' indexer.
+            If i < 200 AndAlso flist.ContainsKey(i) = False Then
+                flist.Add(i, New c_fiducial)
+            End If
+            If flist.ContainsKey(i) = False Then Return
+            flist.Item(i).x = tobj.getX
+            ' TUIO y grows downward from the top of the camera image, while surface v grows upward.
+            ' Flipping it keeps the planes upright.
+            flist.Item(i).y = 1 - tobj.getY
+            flist.Item(i).r = tobj.getAngle
+        End SyncLock
     End Sub
     Private Sub removeTuioObject(ByVal tobj As TUIO.TuioObject) Implements TUIO.TuioListener.removeTuioObject
         Dim i As Integer = tobj.getSymbolID
-        If flist.ContainsKey(i) = True Then
-            ' A marker is dropped only if its last position was within 10% of an edge. A marker
-            ' that disappears in the interior keeps its last pose in the output.
-            If flist.Item(i).x > 0.9 Or flist.Item(i).x < 0.1 Or flist.Item(i).y > 0.9 Or flist.Item(i).y < 0.1 Then
-                flist.Remove(i)
+        SyncLock flist
+            If flist.ContainsKey(i) = True Then
+                ' A marker is dropped only if its last position was within 10% of an edge. A marker
+                ' that disappears in the interior keeps its last pose in the output.
+                If flist.Item(i).x > 0.9 Or flist.Item(i).x < 0.1 Or flist.Item(i).y > 0.9 Or flist.Item(i).y < 0.1 Then
+                    flist.Remove(i)
+                End If
             End If
-        End If
+        End SyncLock
     End Sub
     Private Sub updateTuioObject(ByVal tobj As TUIO.TuioObject) Implements TUIO.TuioListener.updateTuioObject
         Dim i As Integer = tobj.getSymbolID
-        If i < 200 AndAlso flist.ContainsKey(i) = False Then
-            flist.Add(i, New c_fiducial)
-        End If
-        If flist.ContainsKey(i) = False Then Return
-        flist.Item(i).x = tobj.getX
-        flist.Item(i).y = 1 - tobj.getY
-        flist.Item(i).r = tobj.getAngle
+        SyncLock flist
+            If i < 200 AndAlso flist.ContainsKey(i) = False Then
+                flist.Add(i, New c_fiducial)
+            End If
+            If flist.ContainsKey(i) = False Then Return
+            flist.Item(i).x = tobj.getX
+            flist.Item(i).y = 1 - tobj.getY
+            flist.Item(i).r = tobj.getAngle
+        End SyncLock
     End Sub
     ''' <summary>
     ''' Called once per TUIO frame. BeginInvoke queues the expiry on the canvas thread without
@@ -345,10 +356,10 @@ Public Class Reactivision
     Private Sub ExpireDelegate()
         If (Me.m_processing) Then Return
 
-        Me.m_processing = True
         Dim d As GH_Document = OnPingDocument()
         If d Is Nothing Then Return
         If d.SolutionState = GH_ProcessStep.Process Then Return
+        Me.m_processing = True
         ExpireSolution(True)
         Me.m_processing = False
     End Sub
@@ -415,22 +426,19 @@ Public Class TuioTracker
                     m_client.removeTuioListener(m_listener)
                     If m_client.isConnected Then
                         m_client.disconnect()
-                        m_listener = value
                     End If
                 End If
-            Else
-                ' The first listener creates the client on demand, connects it and registers
-                ' itself.
-                m_listener = value
-                If Not m_listener Is Nothing Then
-                    If m_client Is Nothing Then
-                        m_client = New TUIO.TuioClient
-                    End If
-                    If Not m_client.isConnected Then
-                        m_client.connect()
-                    End If
-                    m_client.addTuioListener(m_listener)
+            End If
+            ' The new listener creates the client on demand, connects it and registers itself.
+            m_listener = value
+            If Not m_listener Is Nothing Then
+                If m_client Is Nothing Then
+                    m_client = New TUIO.TuioClient
                 End If
+                If Not m_client.isConnected Then
+                    m_client.connect()
+                End If
+                m_client.addTuioListener(m_listener)
             End If
 
         End Set

@@ -265,6 +265,7 @@ Public Class Mega_Read_OBSOLETE
             tmrEvent.Enabled = False
             ' The sender is the document this handler was attached to in SolveInstance.
             RemoveHandler CType(sender, GH_Document).ObjectsDeleted, AddressOf ObjectsDeleted
+            m_eventObjectsDeleted = False
         End If
     End Sub
 
@@ -284,10 +285,10 @@ Public Class Mega_Read_OBSOLETE
     ' initialize delaytime as integer. this will be the time at which the timer is set
     Dim delaytime As Integer
     ''' <summary>
-    ''' The Environment.TickCount value after which the next tick may expire the solution. It starts
+    ''' The Clock.ElapsedMilliseconds value after which the next tick may expire the solution. It starts
     ''' at 0, so the first tick always expires.
     ''' </summary>
-    Dim TickCount As Integer
+    Dim TickCount As Long
 
     Protected Overrides Sub SolveInstance(ByVal DA As IGH_DataAccess)
 
@@ -324,8 +325,8 @@ Public Class Mega_Read_OBSOLETE
         ' ------------------ Open port and get values -----------------
 
         ' First make sure port exists:
-        If MyPort Is Nothing Then
-            ' Created only once. A later change of the Port input keeps the first port.
+        If MyPort Is Nothing OrElse MyPort.PortName <> "COM" & userPortnumber Then
+            ' Fetched again whenever the Port input changes.
             MyPort = GetAPort("COM" & userPortnumber)
         End If
 
@@ -362,9 +363,9 @@ Public Class Mega_Read_OBSOLETE
 
         ' For example, with a Rate of 500 and a tick at 10000 ms, TickCount becomes 10500 and
         ' ticks before then do nothing. A Rate of 0 expires on every tick.
-        If Environment.TickCount > TickCount Then        ' The way the timer works is that if the TickCount is more than the regular Tickcount (compares the time at which the timer is elapsing as compared to the start time)  
+        If Clock.ElapsedMilliseconds > TickCount Then        ' The way the timer works is that if the TickCount is more than the regular Tickcount (compares the time at which the timer is elapsing as compared to the start time)  
             ' we set the new Tickcount to be equal to the original tick count + the timer value which was input by the user 
-            TickCount = Environment.TickCount + delaytime ' the new time is set for when the timer will run again
+            TickCount = Clock.ElapsedMilliseconds + delaytime ' the new time is set for when the timer will run again
             ' Passing True recomputes at once, so SolveInstance runs again and reads fresh pin
             ' values.
             ExpireSolution(True)                                  ' expire solution once time is reached

@@ -14,6 +14,12 @@ Public Module Module1
     ''' </summary>
     Private Ports As New List(Of SerialPortWrapper)
 
+    ''' <summary>
+    ''' Milliseconds since the plug-in first used it. Unlike Environment.TickCount it never wraps, so
+    ''' the timers' due times can be added to and compared after any uptime.
+    ''' </summary>
+    Friend ReadOnly Clock As Stopwatch = Stopwatch.StartNew()
+
     Public Function GetAPort(ByVal PortName As String) As SerialPortWrapper
         Try
             ' An existing wrapper with this name is reused; a new one is added only when none

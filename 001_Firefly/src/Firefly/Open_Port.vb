@@ -68,6 +68,11 @@ Public Class Open_Port
         If e.Objects.Contains(Me) Then
             ClosePort()
             RemoveHandler CType(sender, GH_Document).ObjectsDeleted, AddressOf ObjectsDeleted
+            ' A deleted component no longer closes the port when its document closes; an undo
+            ' attaches both handlers again at its next solve.
+            RemoveHandler Instances.DocumentServer.DocumentRemoved, AddressOf OnDocRemoved
+            m_eventObjectsDeleted = False
+            m_eventDocRemoved = False
         End If
 
     End Sub

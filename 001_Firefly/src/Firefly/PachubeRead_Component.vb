@@ -323,11 +323,13 @@ Public Class PachubeRead_Component
         '---------------------
         '-- Request feed for data
         '---------------------
-        Dim client As New WebClient
-        ' The API key is sent in this request header, not in the URL.
-        client.Headers.Add("X-PachubeApiKey", API_Key)
-        ' A failed download throws out of SolveInstance, since nothing here catches it.
-        Dim toParse = client.DownloadString(feed)
+        Dim toParse As String
+        Using client As New WebClient
+            ' The API key is sent in this request header, not in the URL.
+            client.Headers.Add("X-PachubeApiKey", API_Key)
+            ' A failed download throws out of SolveInstance, since nothing here catches it.
+            toParse = client.DownloadString(feed)
+        End Using
 
 
 
@@ -387,13 +389,14 @@ Public Class PachubeRead_Component
                     ' field, at 1 it gets the third field, and at 2 the next branch opens. Lines
                     ' "temp,t1,21.5" and "hum,t2,40" give {0} Feed:temp, 21.5 and {1} Feed:hum,
                     ' 40. A line with other than three fields shifts every later group. A trailing
-                    ' newline leaves a last branch holding only "Feed:".
+                    ' newline leaves a last branch holding only "Feed:", and a last group of two
+                    ' fields gives only its "Feed:" item.
                     Dim ID_Switch As Integer = 0
 
                     For i As Integer = 0 To entries.Count - 1
                         If ID_Switch = 0 Then
                             streams.Add("Feed:" & entries.Item(i), path)
-                        ElseIf ID_Switch = 1 Then
+                        ElseIf ID_Switch = 1 AndAlso i + 1 < entries.Count Then
                             streams.Add(entries.Item(i + 1), path)
                         ElseIf ID_Switch >= 2 Then
                             ID_Switch = -1
@@ -429,11 +432,11 @@ Public Class PachubeRead_Component
                 ' With no resolver, external DTDs and entities are never fetched while loading.
                 xmlDoc.XmlResolver = Nothing
                 Try
-                    ' A parse error is only written to the console, and processing goes on with
-                    ' whatever the document holds.
                     xmlDoc.Load(New StringReader(toParse))
                 Catch e As XmlException
-                    Console.WriteLine(e.Message)
+                    ' A feed that is not XML gives its parse error and no outputs.
+                    Me.AddRuntimeMessage(GH_RuntimeMessageLevel.Error, e.Message)
+                    Exit Sub
                 End Try
 
                 Dim xmlDataNodeList As XmlNodeList = xmlDoc.GetElementsByTagName("data")
@@ -508,7 +511,6 @@ Public Class PachubeRead_Component
                 End If
 
             End If
-            client.Dispose()
         End If
 
         '##########

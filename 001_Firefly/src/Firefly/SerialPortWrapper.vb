@@ -123,14 +123,15 @@ Public Class SerialPortWrapper
     Private Sub HandleComPort()
         Try
             TempBuffer += SharedSerialPort.ReadExisting()
-            ' Reads "12,3" then "4" & vbCrLf store "12,34" and split it to {"12", "34"}. A read
-            ' that does not end exactly on CR LF leaves everything buffered.
-            If Right(TempBuffer, 2) = vbCrLf Then
-                _SharedStoredValue = Left(TempBuffer, TempBuffer.Length - 2)
+            ' Reads "12,3" then "4" & vbCrLf & "5" store "12,34" and split it to {"12", "34"}. The
+            ' newest complete line is stored, and the start of the next one stays buffered.
+            If InStr(TempBuffer, vbCrLf) > 0 Then
+                Dim lines() As String = Split(TempBuffer, vbCrLf)
+                _SharedStoredValue = lines(lines.Length - 2)
                 _DataReceived = True
                 ' Stays Nothing until the first complete line arrives.
                 _Sharedpinval = _SharedStoredValue.Split(","c)
-                TempBuffer = String.Empty
+                TempBuffer = lines(lines.Length - 1)
             End If
 
         Catch ex As Exception

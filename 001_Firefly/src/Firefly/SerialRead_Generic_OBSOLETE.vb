@@ -17,7 +17,7 @@ Public Class SerialRead_Generic_OBSOLETE
     Dim m_eventObjectsDeleted As Boolean = False
     Private WithEvents tmrEvent As New System.Windows.Forms.Timer
     Dim delaytime As Integer = Nothing
-    Dim TickCount As Integer
+    Dim TickCount As Long
 
     Public Sub New()
         MyBase.New("Serial Read (Generic)", "Read", "Retrieve a value coming over the Serial Port from the Arduino board.", "Firefly", "I/O Boards")
@@ -73,6 +73,7 @@ Public Class SerialRead_Generic_OBSOLETE
         If e.Objects.Contains(Me) Then
             tmrEvent.Enabled = False
             RemoveHandler CType(sender, GH_Document).ObjectsDeleted, AddressOf ObjectsDeleted
+            m_eventObjectsDeleted = False
         End If
     End Sub
 
@@ -98,8 +99,8 @@ Public Class SerialRead_Generic_OBSOLETE
         ' A negative Rate leaves both outputs empty and skips opening the port.
         If delaytime < 0 Then Return
 
-        ' The port is picked once, so changing Port after the first solution has no effect.
-        If MyPort Is Nothing Then
+        ' The port is picked on the first solution and again whenever the Port input changes.
+        If MyPort Is Nothing OrElse MyPort.PortName <> "COM" & PortNumber Then
             'Open the designated COM port
             MyPort = GetAPort("COM" & PortNumber)
         End If
@@ -137,8 +138,8 @@ Public Class SerialRead_Generic_OBSOLETE
         ' With Rate 200 and the last expiry at TickCount 5000, the next expiry happens on the
         ' first tick after 5200. Ticks come at the Windows Forms default of 100 ms because
         ' Interval is never set.
-        If Environment.TickCount > TickCount Then 'Enfore delay
-            TickCount = Environment.TickCount + Me.delaytime
+        If Clock.ElapsedMilliseconds > TickCount Then 'Enfore delay
+            TickCount = Clock.ElapsedMilliseconds + Me.delaytime
             ExpireSolution(True)
         End If
         tmrEvent.Enabled = True

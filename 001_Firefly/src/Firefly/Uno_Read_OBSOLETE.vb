@@ -20,9 +20,9 @@ Public Class Uno_Read_OBSOLETE
     Private WithEvents tmrEvent As New System.Windows.Forms.Timer
     Dim delaytime As Integer = Nothing
     ''' <summary>
-    ''' Earliest Environment.TickCount value at which the next expiry is allowed.
+    ''' Earliest Clock.ElapsedMilliseconds value at which the next expiry is allowed.
     ''' </summary>
-    Dim TickCount As Integer
+    Dim TickCount As Long
 
     Public Sub New()
         MyBase.New("Uno Read", "Uno Read", _
@@ -93,13 +93,14 @@ Public Class Uno_Read_OBSOLETE
         If e.Objects.Contains(Me) Then
             tmrEvent.Enabled = False
             RemoveHandler CType(sender, GH_Document).ObjectsDeleted, AddressOf ObjectsDeleted
+            m_eventObjectsDeleted = False
         End If
     End Sub
 
     Protected Overrides Sub SolveInstance(ByVal DA As IGH_DataAccess)
 
-        ' The flags make each handler subscribe once per instance. They stay True after
-        ' unsubscribing, so a later solution does not subscribe again.
+        ' The flags make each handler subscribe once per instance. The deletion flag is cleared
+        ' when that handler unsubscribes, so an undone deletion subscribes again.
         If Not m_eventDocRemoved Then
             m_eventDocRemoved = True
             AddHandler Grasshopper.Instances.DocumentServer.DocumentRemoved, AddressOf OnDocRemoved
@@ -120,8 +121,8 @@ Public Class Uno_Read_OBSOLETE
         ' A negative Rate returns before any output is set and before a port is requested.
         If delaytime < 0 Then Return
 
-        ' MyPort is chosen on the first solution only, and later Port changes do not replace it.
-        If MyPort Is Nothing Then
+        ' MyPort is chosen on the first solution and again whenever the Port input changes.
+        If MyPort Is Nothing OrElse MyPort.PortName <> "COM" & PortNumber Then
             'Open the designated COM port
             MyPort = GetAPort("COM" & PortNumber)
         End If
@@ -152,9 +153,9 @@ Public Class Uno_Read_OBSOLETE
         tmrEvent.Enabled = False
         ' The timer interval is never set, so it ticks at the Windows Forms default of 100 ms.
         ' With Rate 500 and the last expiry at TickCount 10000, the next expiry waits until
-        ' Environment.TickCount passes 10500.
-        If Environment.TickCount > TickCount Then 'Enfore delay
-            TickCount = Environment.TickCount + Me.delaytime
+        ' Clock.ElapsedMilliseconds passes 10500.
+        If Clock.ElapsedMilliseconds > TickCount Then 'Enfore delay
+            TickCount = Clock.ElapsedMilliseconds + Me.delaytime
             ExpireSolution(True)
         End If
         tmrEvent.Enabled = True

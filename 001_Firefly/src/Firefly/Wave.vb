@@ -22,6 +22,8 @@ Public Class Wave
     Dim m_eventObjectsDeleted As Boolean = False
     Dim t As Integer
     Dim m_flag As Boolean = False
+    ''' <summary>Steps, Frequency, Wave Length, Amplitude and Base Line at the last solve.</summary>
+    Dim m_shape As String
     Dim f_domain, w_domain As Interval
     Dim pp As New List(Of Point3d)
     Dim Steps As Integer
@@ -83,6 +85,7 @@ Public Class Wave
         If (e.Objects.Contains(Me)) Then
             tmrEvent.Enabled = False
             RemoveHandler CType(sender, GH_Document).ObjectsDeleted, AddressOf ObjectsDeleted
+            m_eventObjectsDeleted = False
         End If
     End Sub
 
@@ -127,8 +130,12 @@ Public Class Wave
             wtf.Add(x)
         Next
 
-        ' Only the first solve seeds data and pp; after that the timer tick rebuilds them.
-        If m_flag = False Then
+        ' The first solve seeds data and pp; after that the timer tick rebuilds them, and a solve
+        ' seeds them again only when the timer is off and an input has changed.
+        Dim shape As String = String.Join(",", Steps, Frequency, Wavelength, Amplitude, BaseLine)
+        If m_flag = False OrElse (Not tmrEvent.Enabled AndAlso shape <> m_shape) Then
+            data.Clear()
+            pp.Clear()
             For i As Integer = 0 To dtf.Count - 1 Step 1
                 data.Add(Math.Cos(dtf(i) * (2 * Math.PI * Frequency) + Math.PI) * Amplitude + BaseLine)
             Next
@@ -138,6 +145,7 @@ Public Class Wave
             Next
             m_flag = True
         End If
+        m_shape = shape
 
         DA.SetDataList(0, pp)
         DA.SetDataList(1, wtf)
@@ -148,14 +156,14 @@ Public Class Wave
     ''' A Windows Forms timer raises Tick on the UI thread, which also runs solutions.
     ''' </summary>
     Private WithEvents tmrEvent As New System.Windows.Forms.Timer()
-    Private TickCount As Integer
+    Private TickCount As Long
 
     Private Sub tmrEvent_Tick(sender As Object, e As EventArgs) Handles tmrEvent.Tick
         ' Stopped during the handler and restarted at the end, so the interval counts from the end
         ' of this work.
         tmrEvent.Enabled = False
-        If Environment.TickCount > TickCount Then
-            TickCount = Environment.TickCount
+        If Clock.ElapsedMilliseconds > TickCount Then
+            TickCount = Clock.ElapsedMilliseconds
 
             result.Clear()
             data.Clear()

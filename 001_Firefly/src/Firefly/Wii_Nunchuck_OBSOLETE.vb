@@ -78,6 +78,7 @@ Public Class Wii_Nunchuck_OBSOLETE
         If (e.Objects.Contains(Me)) Then
             tmrEvent.Enabled = False
             RemoveHandler CType(sender, GH_Document).ObjectsDeleted, AddressOf ObjectsDeleted
+            m_eventObjectsDeleted = False
         End If
     End Sub
 
@@ -103,8 +104,8 @@ Public Class Wii_Nunchuck_OBSOLETE
         ' A negative rate leaves without setting any output.
         If delaytime < 0 Then Exit Sub
 
-        ' The wrapper is fetched only once, so a later change of port number does not replace it.
-        If MyPort Is Nothing Then MyPort = GetAPort("COM" & COMnumber)
+        ' The wrapper is fetched again when the port number changes.
+        If MyPort Is Nothing OrElse MyPort.PortName <> "COM" & COMnumber Then MyPort = GetAPort("COM" & COMnumber)
 
         If Startserialportflag And MyPort.IsOpen Then
             For i As Integer = 0 To 6
@@ -126,7 +127,7 @@ Public Class Wii_Nunchuck_OBSOLETE
     ''' </summary>
     Private WithEvents tmrEvent As New Timer()
     Dim delaytime As Integer = Nothing
-    Private TickCount As Integer
+    Private TickCount As Long
 
     Public Function GetPortValue() As String
         Return MyPort.SharedStoredValue
@@ -141,8 +142,8 @@ Public Class Wii_Nunchuck_OBSOLETE
         ' Stopped during the handler and restarted at the end, so the interval counts from the end
         ' of this expire.
         tmrEvent.Enabled = False
-        If Environment.TickCount > TickCount Then
-            TickCount = Environment.TickCount + delaytime
+        If Clock.ElapsedMilliseconds > TickCount Then
+            TickCount = Clock.ElapsedMilliseconds + delaytime
             ExpireSolution(True)
         End If
         tmrEvent.Enabled = True

@@ -12,6 +12,7 @@ public sealed class FireFlyApp(JsonStore<TaskList> tasks, IDownloader downloader
 {
     private readonly JsonStore<TaskList> _tasks = tasks;
     private readonly IDownloader _downloader = downloader;
+    private readonly SemaphoreSlim _submitGate = new(1, 1);
 
     /// <summary>
     /// 把一条资源交给迅雷并登记任务。任务的全部数据在下这一刻就定下来——迅雷的界面
@@ -20,37 +21,46 @@ public sealed class FireFlyApp(JsonStore<TaskList> tasks, IDownloader downloader
     /// </summary>
     public async Task<DownloadTask> SubmitAsync(MediaQuery query, Release release, CancellationToken ct)
     {
-        // Duplicate check runs before anything is sent, matching on InfoHash case-insensitively;
-        // only active tasks count, so a finished release can be submitted again.
-        var existing = _tasks.Read(l => l.Tasks.FirstOrDefault(t => t.IsActive &&
-            string.Equals(t.Release.InfoHash, release.InfoHash, StringComparison.OrdinalIgnoreCase)));
-        if (existing is not null)
-            return existing;
-
-        var name = ReleaseDisplay.Name(query, release);
-        // The display name is written into both the record and the magnet so the downloader's copy
-        // and ours carry the same name.
-        release = release with { DisplayName = name, Magnet = ReleaseDisplay.WithDisplayName(release.Magnet, name) };
-
-        // The task is stored only after the downloader accepts it; if this throws, nothing is
-        // recorded.
-        await _downloader.SubmitAsync(release, ct).ConfigureAwait(false);
-
-        var task = new DownloadTask
+        // One submit at a time, so the duplicate check below and the store both see any
+        // task a concurrent submit of the same release has just added.
+        await _submitGate.WaitAsync(ct).ConfigureAwait(false);
+        try
         {
-            Query = query,
-            Release = release,
-            BytesTotal = release.Files.Count > 0 ? release.Files.Sum(f => f.Size) : release.SizeBytes,
-            Message = "已交给迅雷，等待开始下载"
-        };
-        // Insert and write happen under the store lock, but the duplicate check above is a
-        // separate read, so two concurrent submits of one hash can both get through.
-        _tasks.Update(l =>
+            // Duplicate check runs before anything is sent, matching on InfoHash case-insensitively;
+            // only active tasks count, so a finished release can be submitted again.
+            var existing = _tasks.Read(l => l.Tasks.FirstOrDefault(t => t.IsActive &&
+                string.Equals(t.Release.InfoHash, release.InfoHash, StringComparison.OrdinalIgnoreCase)));
+            if (existing is not null)
+                return existing;
+
+            var name = ReleaseDisplay.Name(query, release);
+            // The display name is written into both the record and the magnet so the downloader's copy
+            // and ours carry the same name.
+            release = release with { DisplayName = name, Magnet = ReleaseDisplay.WithDisplayName(release.Magnet, name) };
+
+            // The task is stored only after the downloader accepts it; if this throws, nothing is
+            // recorded.
+            await _downloader.SubmitAsync(release, ct).ConfigureAwait(false);
+
+            var task = new DownloadTask
+            {
+                Query = query,
+                Release = release,
+                BytesTotal = release.Files.Count > 0 ? release.Files.Sum(f => f.Size) : release.SizeBytes,
+                Message = "已交给迅雷，等待开始下载"
+            };
+            // Insert and write happen under the store lock.
+            _tasks.Update(l =>
+            {
+                l.Tasks.Insert(0, task);   // 最新的在前面
+                return 0;
+            });
+            return task;
+        }
+        finally
         {
-            l.Tasks.Insert(0, task);   // 最新的在前面
-            return 0;
-        });
-        return task;
+            _submitGate.Release();
+        }
     }
 
     /// <summary>整个任务队列，最新的在前面。</summary>

@@ -95,8 +95,8 @@ public static partial class ReleaseParser
     [GeneratedRegex(@"(?:(?<![A-Za-z0-9])[Ss]\d{1,2}[\s._-]?[Ee][Pp]?|(?<![A-Za-z0-9])[Ee][Pp]?)(?<n>\d{1,3})(?![0-9])")]
     private static partial Regex EpisodeRegex();
 
-    /// <summary>第05集 / 第10话。</summary>
-    [GeneratedRegex(@"第\s*(\d{1,3})\s*[集话話]")]
+    /// <summary>第05集 / 第10话 / 第０５集（全角数字）。</summary>
+    [GeneratedRegex(@"第\s*([0-9０-９]{1,3})\s*[集话話]")]
     private static partial Regex EpisodeChineseRegex();
 
     /// <summary>【XX发布】/【XX发布组】。</summary>
@@ -126,7 +126,8 @@ public static partial class ReleaseParser
     [GeneratedRegex(@"HDR10\+|HDR10Plus", RegexOptions.IgnoreCase)]
     private static partial Regex Hdr10PlusRegex();
 
-    [GeneratedRegex(@"HDR", RegexOptions.IgnoreCase)]
+    /// <summary>HDR / HDR10, but not the HDRip source tag.</summary>
+    [GeneratedRegex(@"HDR(?!ip)", RegexOptions.IgnoreCase)]
     private static partial Regex HdrRegex();
 
     [GeneratedRegex(@"Atmos|全景声", RegexOptions.IgnoreCase)]
@@ -232,8 +233,9 @@ public static partial class ReleaseParser
             return int.Parse(match.Groups["n"].Value);
         }
 
+        // Full-width digits become ASCII ones under NFKC, which int.Parse needs.
         match = EpisodeChineseRegex().Match(fileName);
-        return match.Success ? int.Parse(match.Groups[1].Value) : null;
+        return match.Success ? int.Parse(match.Groups[1].Value.Normalize(System.Text.NormalizationForm.FormKC)) : null;
     }
 
     /// <summary>发布组：【XX发布】取 XX；括号内含 www.XX.com 时取大写的站点名。</summary>
