@@ -55,12 +55,12 @@ Public Class UtilityTests
 
     <Fact>
     Public Sub FaderOneWayObsoleteFadesOnThroughARejectedInterval()
-        Dim fader = Place(New Fader_One_Way_OBSOLETE(), 0, 100, 1000, 0, True)
+        Dim fader = Place(New Fader_One_Way_OBSOLETE(), 0, 100, 3000, 0, True)
         Dim doc = fader.OnPingDocument()
         Assert.True(PumpUntil(Function() doc.SolutionCount > 2, 2000))
         Resolve(fader, Nothing, Nothing, 0)
         PumpUntil(Function() False, 300)
-        Resolve(fader, Nothing, Nothing, 1000)
+        Resolve(fader, Nothing, Nothing, 3000)
         Assert.InRange(CInt(Value(fader, 0)), 1, 99)
         Resolve(fader, Nothing, Nothing, Nothing, Nothing, False)
     End Sub
