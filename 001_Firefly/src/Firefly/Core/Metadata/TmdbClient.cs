@@ -94,7 +94,7 @@ public sealed partial class TmdbClient
     /// Only "movie" and "tv" entries are kept, so people and any other media type from the multi
     /// search are dropped, and TotalResults can exceed the number of items returned.
     /// </summary>
-    internal static TmdbPageResult ToSearchPage(TmdbPage? page, string images = "https://image.tmdb.org/t/p")
+    internal static TmdbPageResult ToSearchPage(TmdbPage? page, string images = TmdbSettings.DefaultImageBase)
         => new(page?.Page ?? 1, Math.Min(page?.TotalPages ?? 1, 500), page?.TotalResults ?? 0,
             page?.Results?.Where(r => r.MediaType is "movie" or "tv")
                 .Select(r => r.ToItem(r.MediaType == "tv" ? MediaKind.Series : MediaKind.Movie, images)).ToList() ?? []);
@@ -242,7 +242,7 @@ public sealed partial class TmdbClient
         JsonElement r,
         IReadOnlyList<string> watchRegions,
         DateOnly? today = null,
-        string images = "https://image.tmdb.org/t/p")
+        string images = TmdbSettings.DefaultImageBase)
     {
         var isMovie = kind == MediaKind.Movie;
         var title = Str(r, isMovie ? "title" : "name") ?? "";
@@ -256,7 +256,7 @@ public sealed partial class TmdbClient
         // gives 45; an empty array or all zeros gives null.
         var runtime = isMovie
             ? Int(r, "runtime")
-            : Arr(r, "episode_run_time").Select(e => e.ValueKind == JsonValueKind.Number ? e.GetInt32() : 0).FirstOrDefault(v => v > 0) is > 0 ? Arr(r, "episode_run_time").Select(e => e.ValueKind == JsonValueKind.Number ? e.GetInt32() : 0).First(v => v > 0) : (int?)null;
+            : Arr(r, "episode_run_time").Select(e => e.ValueKind == JsonValueKind.Number ? e.GetInt32() : 0).FirstOrDefault(v => v > 0) is var first and > 0 ? first : (int?)null;
 
         var people = new List<TmdbPerson>();
         var cast = new List<TmdbPerson>();
@@ -271,19 +271,19 @@ public sealed partial class TmdbClient
                 .GroupBy(c => Str(c, "name") ?? "")
                 .Select(g => new TmdbPerson(g.Key,
                     string.Join(" / ", g.Select(c => Str(c, "job") == "Director" ? "导演" : "编剧").Distinct()),
-                    g.Select(c => Image(images, "/w185", Str(c, "profile_path"))).FirstOrDefault(u => u != null), null))
+                    g.Select(c => Image(images, ProfileSize, Str(c, "profile_path"))).FirstOrDefault(u => u != null), null))
                 .Take(6));
             cast.AddRange(Arr(credits, "cast").Take(18).Select(c => new TmdbPerson(Str(c, "name") ?? "",
-                Str(c, "character"), Image(images, "/w185", Str(c, "profile_path")), null)));
+                Str(c, "character"), Image(images, ProfileSize, Str(c, "profile_path")), null)));
         }
         else if (!isMovie)
         {
             people.AddRange(Arr(r, "created_by").Take(6).Select(c => new TmdbPerson(Str(c, "name") ?? "",
-                "主创", Image(images, "/w185", Str(c, "profile_path")), null)));
+                "主创", Image(images, ProfileSize, Str(c, "profile_path")), null)));
             if (r.TryGetProperty("aggregate_credits", out var aggregate))
                 cast.AddRange(Arr(aggregate, "cast").Take(18).Select(c => new TmdbPerson(Str(c, "name") ?? "",
                     Arr(c, "roles").Select(role => Str(role, "character")).FirstOrDefault(n => !string.IsNullOrEmpty(n)),
-                    Image(images, "/w185", Str(c, "profile_path")), Int(c, "total_episode_count"))));
+                    Image(images, ProfileSize, Str(c, "profile_path")), Int(c, "total_episode_count"))));
         }
 
         var videos = r.TryGetProperty("videos", out var vv)
@@ -446,7 +446,7 @@ public sealed partial class TmdbClient
         [JsonPropertyName("genre_ids")] public List<int>? GenreIds { get; set; }
         [JsonPropertyName("media_type")] public string? MediaType { get; set; }
 
-        public TmdbItem ToItem(MediaKind kind, string images = "https://image.tmdb.org/t/p")
+        public TmdbItem ToItem(MediaKind kind, string images = TmdbSettings.DefaultImageBase)
         {
             // The kind-specific field comes first, falling back to the other one; search results
             // can carry either title or name.
