@@ -26,10 +26,8 @@ public static class DiscoverPlanner
     {
         // An exact key match wins, then the first configured category. If there are none, a
         // built-in movie category is used, so an empty configuration still yields a plan.
-        var found = rule.Categories.FirstOrDefault(c => c.Key == key) ?? rule.Categories.FirstOrDefault()
-                     ?? new DiscoverCategory { Key = "movie", Label = "电影",
-                                               Segment = "movie" };
-        return found;
+        return rule.Categories.FirstOrDefault(c => c.Key == key) ?? rule.Categories.FirstOrDefault()
+               ?? new DiscoverCategory { Key = "movie", Label = "电影", Segment = "movie" };
     }
 
     // 时间行：近 7 年逐年，再 3 个十年区间，最后“更早”
@@ -150,7 +148,7 @@ public static class DiscoverPlanner
                 break;
             case "top":
                 parameters["sort_by"] = "vote_average.desc";
-                parameters[isMovie ? "vote_count.gte" : "vote_count.gte"] = isMovie ? "300" : "150";
+                parameters["vote_count.gte"] = isMovie ? "300" : "150";
                 break;
             case "votes":
                 parameters["sort_by"] = "vote_count.desc";

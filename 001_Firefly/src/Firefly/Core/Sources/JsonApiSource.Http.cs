@@ -1,4 +1,5 @@
 using System.Text.Json;
+using FireFly.Core.Rules;
 
 namespace FireFly.Core.Sources;
 
@@ -31,7 +32,7 @@ public sealed partial class JsonApiSource
         throw new SourceException(last is SourceException ? last.Message : $"{Name} 所有地址都不可用", last);
     }
 
-    internal static string SearchUrl(Rules.SourceRule rule, string endpoint, string keyword, int limit, int offset)
+    internal static string SearchUrl(SourceRule rule, string endpoint, string keyword, int limit, int offset)
     {
         var request = rule.Request;
         var url = endpoint.Trim();

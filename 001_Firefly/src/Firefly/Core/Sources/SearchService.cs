@@ -202,8 +202,8 @@ public sealed class SearchService
 
     private static string ColonToSpace(string title) => string.Join(' ', title.Replace('：', ' ').Replace(':', ' ').Split(' ', StringSplitOptions.RemoveEmptyEntries));
 
-    /// <summary>降级档：枪版为 2，ForeignOnly 不为 false 的为 1，其余为 0。</summary>
-    public static int Demotion(Release r) => r.Traits.MediaSource == "枪版" ? 2 : r.Traits.ForeignOnly != false ? 1 : 0;
+    /// <summary>降级档：枪版为 2，ForeignOnly 的为 1，其余为 0。</summary>
+    public static int Demotion(Release r) => r.Traits.MediaSource == ReleaseParser.CamSource ? 2 : r.Traits.ForeignOnly ? 1 : 0;
 
     /// <summary>
     /// 挖掘层的触发条件。按包型计数，不按总数：整季、多分集、单集任一类不足五条就继续挖掘。
