@@ -191,8 +191,8 @@ Namespace Firefly
 
         Public Overrides Sub AppendAdditionalMenuItems(ByVal iMenu As System.Windows.Forms.ToolStripDropDown)
 
-            Menu_AppendItem(iMenu, "Digital", AddressOf Menu_DigitalClicked2, True, Digital)
-            Menu_AppendItem(iMenu, "Servo", AddressOf Menu_ServoClicked2, True, Servo)
+            Menu_AppendItem(iMenu, "Digital", AddressOf Menu_DigitalClicked, True, Digital)
+            Menu_AppendItem(iMenu, "Servo", AddressOf Menu_ServoClicked, True, Servo)
             Menu_AppendSeparator(iMenu)
 
             '' You must still call the base class in order to get all the standard menu options set up.
@@ -201,7 +201,7 @@ Namespace Firefly
         End Sub
 
 
-        Private Sub Menu_DigitalClicked2(ByVal sender As Object, ByVal e As EventArgs)
+        Private Sub Menu_DigitalClicked(ByVal sender As Object, ByVal e As EventArgs)
 
             m_Digital = True
             m_Servo = False
@@ -209,7 +209,7 @@ Namespace Firefly
 
         End Sub
 
-        Private Sub Menu_ServoClicked2(ByVal sender As Object, ByVal e As EventArgs)
+        Private Sub Menu_ServoClicked(ByVal sender As Object, ByVal e As EventArgs)
 
             m_Servo = True
             m_Digital = False

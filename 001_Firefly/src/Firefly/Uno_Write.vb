@@ -32,7 +32,7 @@ Public Class Uno_Write
     ''' carries the value. Digital sends 10000 or 10001, PWM sends 20000 to 20255, and servo sends
     ''' 30000 to 30180.
     ''' </summary>
-    Dim m_Ditial_offset As Integer = 10000
+    Dim m_Digital_offset As Integer = 10000
     Dim m_PWM_offset As Integer = 20000
     Dim m_Servo_offset As Integer = 30000
 
@@ -312,11 +312,11 @@ Public Class Uno_Write
                 ' more than one flag is set. Any value of 0 or less sends 10000 (LOW) and any
                 ' value of 1 or more sends 10001 (HIGH), so an input of 5 still sends HIGH. The
                 ' two tests together cover every integer.
-                Pin13Cmd = m_Ditial_offset.ToString()
+                Pin13Cmd = m_Digital_offset.ToString()
                 Pin13Val = "LOW"
                 'if high , write high
             ElseIf WPin13Cmd >= 1 Then
-                Pin13Cmd = (m_Ditial_offset + 1).ToString()
+                Pin13Cmd = (m_Digital_offset + 1).ToString()
                 Pin13Val = "HIGH"
             End If
             'then if servo state is true
@@ -350,11 +350,11 @@ Public Class Uno_Write
             ' if low , write low
             If WPin12Cmd <= 0 Then
                 ' Same digital encoding as pin 13.
-                Pin12Cmd = m_Ditial_offset.ToString()
+                Pin12Cmd = m_Digital_offset.ToString()
                 Pin12Val = "LOW"
                 'if high , write high
             ElseIf WPin12Cmd >= 1 Then
-                Pin12Cmd = (m_Ditial_offset + 1).ToString()
+                Pin12Cmd = (m_Digital_offset + 1).ToString()
                 Pin12Val = "HIGH"
             End If
             'then if servo state is true
@@ -386,11 +386,11 @@ Public Class Uno_Write
             If WPin11Cmd <= 0 Then
                 ' Pin 11 uses the getters without the 2 suffix because it is registered as an
                 ' IntegerParameter_PWM input.
-                Pin11Cmd = m_Ditial_offset.ToString()
+                Pin11Cmd = m_Digital_offset.ToString()
                 Pin11Val = "LOW"
                 'if high , write high
             ElseIf WPin11Cmd >= 1 Then
-                Pin11Cmd = (m_Ditial_offset + 1).ToString()
+                Pin11Cmd = (m_Digital_offset + 1).ToString()
                 Pin11Val = "HIGH"
             End If
             'then if PWM state is true
@@ -440,11 +440,11 @@ Public Class Uno_Write
             If WPin10Cmd <= 0 Then
                 ' Same digital encoding as pin 13, read through the IntegerParameter_Servo
                 ' getters.
-                Pin10Cmd = m_Ditial_offset.ToString()
+                Pin10Cmd = m_Digital_offset.ToString()
                 Pin10Val = "LOW"
                 'if high , write high
             ElseIf WPin10Cmd >= 1 Then
-                Pin10Cmd = (m_Ditial_offset + 1).ToString()
+                Pin10Cmd = (m_Digital_offset + 1).ToString()
                 Pin10Val = "HIGH"
             End If
             'then if servo state is true
@@ -473,11 +473,11 @@ Public Class Uno_Write
             ' if low , write low
             If WPin9Cmd <= 0 Then
                 ' Same digital encoding as pin 13.
-                Pin9Cmd = m_Ditial_offset.ToString()
+                Pin9Cmd = m_Digital_offset.ToString()
                 Pin9Val = "LOW"
                 'if high , write high
             ElseIf WPin9Cmd >= 1 Then
-                Pin9Cmd = (m_Ditial_offset + 1).ToString()
+                Pin9Cmd = (m_Digital_offset + 1).ToString()
                 Pin9Val = "HIGH"
             End If
             'then if servo state is true
@@ -506,11 +506,11 @@ Public Class Uno_Write
             ' if low , write low
             If WPin8Cmd <= 0 Then
                 ' Same digital encoding as pin 13.
-                Pin8Cmd = m_Ditial_offset.ToString()
+                Pin8Cmd = m_Digital_offset.ToString()
                 Pin8Val = "LOW"
                 'if high , write high
             ElseIf WPin8Cmd >= 1 Then
-                Pin8Cmd = (m_Ditial_offset + 1).ToString()
+                Pin8Cmd = (m_Digital_offset + 1).ToString()
                 Pin8Val = "HIGH"
             End If
             'then if servo state is true
@@ -539,11 +539,11 @@ Public Class Uno_Write
             ' if low , write low
             If WPin6Cmd <= 0 Then
                 ' Same three-mode handling as pin 11.
-                Pin6Cmd = m_Ditial_offset.ToString()
+                Pin6Cmd = m_Digital_offset.ToString()
                 Pin6Val = "LOW"
                 'if high , write high
             ElseIf WPin6Cmd >= 1 Then
-                Pin6Cmd = (m_Ditial_offset + 1).ToString()
+                Pin6Cmd = (m_Digital_offset + 1).ToString()
                 Pin6Val = "HIGH"
             End If
             'then if PWM state is true
@@ -587,11 +587,11 @@ Public Class Uno_Write
             ' if low , write low
             If WPin5Cmd <= 0 Then
                 ' Same three-mode handling as pin 11.
-                Pin5Cmd = m_Ditial_offset.ToString()
+                Pin5Cmd = m_Digital_offset.ToString()
                 Pin5Val = "LOW"
                 'if high , write high
             ElseIf WPin5Cmd >= 1 Then
-                Pin5Cmd = (m_Ditial_offset + 1).ToString()
+                Pin5Cmd = (m_Digital_offset + 1).ToString()
                 Pin5Val = "HIGH"
             End If
             'then if PWM state is true
@@ -635,11 +635,11 @@ Public Class Uno_Write
             ' if low , write low
             If WPin3Cmd <= 0 Then
                 ' Same three-mode handling as pin 11.
-                Pin3Cmd = m_Ditial_offset.ToString()
+                Pin3Cmd = m_Digital_offset.ToString()
                 Pin3Val = "LOW"
                 'if high , write high
             ElseIf WPin3Cmd >= 1 Then
-                Pin3Cmd = (m_Ditial_offset + 1).ToString()
+                Pin3Cmd = (m_Digital_offset + 1).ToString()
                 Pin3Val = "HIGH"
             End If
             'then if PWM state is true
