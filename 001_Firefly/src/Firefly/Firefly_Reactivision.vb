@@ -137,11 +137,11 @@ Public Class Reactivision
         Dim go As Boolean
         DA.GetData(1, go)
 
-        Dim ga As Boolean
-        DA.GetData(3, ga)
+        Dim drawTags As Boolean
+        DA.GetData(3, drawTags)
 
-        Dim gb As Boolean
-        DA.GetData(4, gb)
+        Dim drawBox As Boolean
+        DA.GetData(4, drawBox)
 
         Dim br As Double = 0
         DA.GetData(2, br)
@@ -182,7 +182,7 @@ Public Class Reactivision
                 Dim tdomy As New Interval(0, br)
                 tsrf = New Rhino.Geometry.PlaneSurface(tpl, tdomx, tdomy)
 
-                If gb Then
+                If drawBox Then
                     ' The frame is built once and reused until the scale changes or B is turned
                     ' off.
                     If m_display Is Nothing Then
@@ -247,7 +247,7 @@ Public Class Reactivision
                             tpl.Rotate(kvp.Value.r, tpl.Normal)
                             plist.Add(tpl)
                             idlist.Add(kvp.Key)
-                            If ga Then
+                            If drawTags Then
                                 t_display.AddText(kvp.Key.ToString(), tpl, 1, Color.DarkRed)
                             End If
                         Next
