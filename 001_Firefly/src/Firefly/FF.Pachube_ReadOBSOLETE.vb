@@ -72,14 +72,10 @@ Public Class Pachube_Read_OBSOLETE
         ' feed.csv returns a time sorted array of the last 5 times that a feed was updated
         ' The code below allows a user to pass the most recent update from Pachube to an output
 
-        Dim timeValue As Long = Date.Now.Ticks
-        ' Date and time both come from the same tick value, so the message describes a single
-        ' instant.
-        Dim dateTime As New DateTime(timeValue)
-        Dim time, strdate As String
-        time = dateTime.ToLongTimeString
-        dateTime = New DateTime(timeValue)
-        strdate = dateTime.ToLongDateString
+        ' Date and time both come from the same value, so the message describes a single instant.
+        Dim dateTime As DateTime = Date.Now
+        Dim time As String = dateTime.ToLongTimeString
+        Dim strdate As String = dateTime.ToLongDateString
 
         ' Automatically send Pachube api key with every request
         Dim CSVpoll As String
@@ -138,20 +134,15 @@ Public Class Pachube_Read_OBSOLETE
                 For Each childnode As System.Xml.XmlNode In childnodes
                     Select Case childnode.Name
                         Case "tag"
-                            Dim TagASCII As String = childnode.InnerText
-                            TagList.Add(TagASCII)
+                            TagList.Add(childnode.InnerText)
                         Case "current_value"
-                            Dim CurrentValue As String = childnode.InnerText
-                            CurrentList.Add(CurrentValue)
+                            CurrentList.Add(childnode.InnerText)
                         Case "max_value"
-                            Dim MaxValue As String = childnode.InnerText
-                            Value_MaxList.Add(MaxValue)
+                            Value_MaxList.Add(childnode.InnerText)
                         Case "min_value"
-                            Dim MinValue As String = childnode.InnerText
-                            Value_MinList.Add(MinValue)
+                            Value_MinList.Add(childnode.InnerText)
                         Case "unit"
-                            Dim UnitsString As String = childnode.InnerText
-                            UnitsList.Add(UnitsString)
+                            UnitsList.Add(childnode.InnerText)
                     End Select
                 Next
             Next

@@ -310,13 +310,8 @@ Public Class PachubeRead_Component
         '------------------
         '-- Date and Time
         '-----------------
-        Dim datenow As DateTime
-        datenow = DateTime.Now
-        Dim nowticks As Long
-        nowticks = datenow.Ticks
-        datenow = New DateTime(nowticks)
+        Dim datenow As DateTime = DateTime.Now
         Dim nowtime = datenow.ToLongTimeString
-        datenow = New DateTime(nowticks)
         Dim nowdate = datenow.ToLongDateString
 
 
@@ -466,17 +461,13 @@ Public Class PachubeRead_Component
                             Case "tag"
                                 Tag.Add(xmlelem.InnerText)
                             Case "current_value"
-                                Dim Val = xmlelem.InnerText
-                                Value.Add(Val)
+                                Value.Add(xmlelem.InnerText)
                             Case "max_value"
-                                Dim Mx = xmlelem.InnerText
-                                Max.Add(Mx)
+                                Max.Add(xmlelem.InnerText)
                             Case "min_value"
-                                Dim Mn = xmlelem.InnerText
-                                Min.Add(Mn)
+                                Min.Add(xmlelem.InnerText)
                             Case "unit"
-                                Dim Un = xmlelem.InnerText
-                                Unit.Add(Un)
+                                Unit.Add(xmlelem.InnerText)
                         End Select
 
                     Next
