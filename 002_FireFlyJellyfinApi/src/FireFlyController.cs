@@ -35,7 +35,7 @@ public sealed class FireFlyController : ControllerBase
     }
 
     // 接口的响应统一用 Web 默认选项的 System.Text.Json 序列化
-    private static readonly System.Text.Json.JsonSerializerOptions ApiJsonOptions = new System.Text.Json.JsonSerializerOptions(System.Text.Json.JsonSerializerDefaults.Web);
+    private static readonly JsonSerializerOptions ApiJsonOptions = new(JsonSerializerDefaults.Web);
 
     /// <summary>
     /// All responses go through one serializer with Web defaults, which means camelCase names. The
@@ -43,7 +43,7 @@ public sealed class FireFlyController : ControllerBase
     /// </summary>
     private IActionResult ApiJson(object value, int statusCode = 200) => new ContentResult
     {
-        Content = System.Text.Json.JsonSerializer.Serialize(value, ApiJsonOptions),
+        Content = JsonSerializer.Serialize(value, ApiJsonOptions),
         ContentType = "application/json; charset=utf-8",
         StatusCode = statusCode,
     };
@@ -653,9 +653,7 @@ public sealed class FireFlyController : ControllerBase
         {
             return null;
         }
-        var ra = Root(a);
-        var rb = Root(b);
-        return ra == rb;
+        return Root(a) == Root(b);
 
         static string Root(string p)
         {

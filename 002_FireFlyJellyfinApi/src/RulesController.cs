@@ -152,8 +152,7 @@ public sealed class RulesController : ControllerBase
             // Only one page is fetched so the test stays quick; the count reflects that page
             // alone.
             var page = await source!.SearchAsync(keyword, cts.Token, maxPages: 1).ConfigureAwait(false);
-            var report = new SourceReport(rule.Name, true, clock.Elapsed, page.Count, null);
-            Remember(report);
+            Remember(new SourceReport(rule.Name, true, clock.Elapsed, page.Count, null));
             return ApiJson(new
             {
                 ok = true,
