@@ -10,7 +10,7 @@ namespace FireFly.Jellyfin.Api;
 /// <summary>媒体库的一个目录：路径、所属库的 ID 与库的类型。</summary>
 public sealed record LibraryLocation(string Location, string LibraryId, string Service);
 
-/// <summary>F5 的媒体服务器入口在 Jellyfin 上的实现：电影库与剧集库的目录、扫库、按 TMDb ID 或片名年份查条目。</summary>
+/// <summary>媒体服务器入口在 Jellyfin 上的实现：电影库与剧集库的目录、扫库、按 TMDb ID 或片名年份查条目。</summary>
 public sealed class JellyfinMediaHost(ILibraryManager library) : IMediaHost
 {
     public LibraryPaths GetLibraryPaths()
